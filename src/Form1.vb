@@ -329,13 +329,16 @@ Partial Public Class Form1
                     Dim Param() As String = dr("JK_Optima_Cron_JSON").ToString.Split("#"c)
                     Dim rezultat As String = ""
                     Try
-                        ' Actions with an empty Case, and names not listed here, leave rezultat
-                        ' empty. An empty result is recorded as not successful below.
+                        ' The product attribute and HA actions call their function. Actions with an
+                        ' empty Case, and names not listed here, leave rezultat empty. An empty
+                        ' result is recorded as not successful below.
                         Select Case dr("JK_Optima_Cron_Dzialanie")
 
                             Case "Generowanie_PW_RW_cechy"
                             Case "Dodaj_Atrybuty_Towaru"
+                                rezultat = GenerujDokumenty.JK_Dodaj_Atrybuty_Towaru(Param(0), "Dodaj_Atrybuty_Towaru")
                             Case "Usun_Atrybuty_Towaru"
+                                rezultat = GenerujDokumenty.JK_Usun_Atrybuty_Towaru(Param(0), "Usun_Atrybuty_Towaru")
                             Case "Dodanie_Firmy"
                             Case "BackUP_Firmy"
                             Case "Restore_Firmy"

@@ -588,7 +588,7 @@ Module GenerujDokumenty
                             Dim pom_Ilosc As Double = JK_Bibliotekax_4.Module_JK_Funkcje.JK_MIN(pom_zw_Ilosc(_Suma), Element.IloscJM)
 
                             Element.IloscJM = pom_Ilosc
-                            pom_zw_Ilosc(_Suma) -= (pom_Ilosc * -1)
+                            pom_zw_Ilosc(_Suma) -= pom_Ilosc
 
                             _No_Del.Add(Element.ID.ToString)
                         End If

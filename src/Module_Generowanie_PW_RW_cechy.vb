@@ -35,7 +35,7 @@ Module Module_Generowanie_PW_RW_cechy
 
                 ' Each file has its own job row and its own Try, so an error in one file is
                 ' recorded for it and the loop moves on to the next.
-                For Each Plik_Z_Kolektor As Object In Pliki_FileInfo
+                For Each Plik_Z_Kolektor As Object In Pliki_FileInfo.Select(Function(f) f.Name)
 
                     Form1.NotifyIcon1.ShowBalloonTip(1000, "SOLLAZO Optima Cron", vbCrLf & "Generowanie (PW => RW (z cechami))...", ToolTipIcon.Info)
                     ' Inserts the job row before any work, with quotes in the path doubled for the

@@ -43,7 +43,7 @@ Module Module_Generowanie_RW_PW
 
                     LOG_Zapisz_do_LOGu("Pobrano listę plików: " + _Lista_plików.Length.ToString)
 
-                    For Each _AlohomoraFiles In _Lista_plików
+                    For Each _AlohomoraFiles In _Lista_plików.Select(Function(f) f.Name)
 
                         Try
                             Dim _FilePlik As New StreamReader(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
@@ -103,7 +103,7 @@ Module Module_Generowanie_RW_PW
                                 If _SkladRecepturySQL.Rows.Count > 0 Then
 
                                     'dla powycej towaru z PW iterujemy grupy magazynowe
-                                    Dim _SqlMagGrupa As DataTable = Tabela_Select("CDN.ProdSkladniki.PdS_MagId", "CDN.ProdSkladniki INNER JOIN CDN.Towary ON CDN.ProdSkladniki.PdS_TwrId = CDN.Towary.Twr_TwrId", "(CDN.Towary.Twr_Typ = 1) AND (CDN.ProdSkladniki.PdS_PdRId = " & _SkladRecepturySQL.Rows(0).Item("PdR_PdRId") & ")", "PdS_MagId")
+                                    Dim _SqlMagGrupa As DataTable = Tabela_Select("DISTINCT CDN.ProdSkladniki.PdS_MagId", "CDN.ProdSkladniki INNER JOIN CDN.Towary ON CDN.ProdSkladniki.PdS_TwrId = CDN.Towary.Twr_TwrId", "(CDN.Towary.Twr_Typ = 1) AND (CDN.ProdSkladniki.PdS_PdRId = " & _SkladRecepturySQL.Rows(0).Item("PdR_PdRId") & ")", "PdS_MagId")
                                     For Each _SqlMagGrupa_Row As DataRow In _SqlMagGrupa.Rows
 
                                         Dim _RW_Prod As DokumentHaMag = JK_OPT_Sesja.CreateObject("CDN.DokumentyHaMag").AddNew

@@ -32,10 +32,18 @@ Public Module Pomocnicze
         Dim _Forma As Form1 = Global.JK_Optima_Cron.My.MyProject.Forms.Form1
         If Not _Forma.Visible Then
             _Forma.Show()
-            Application.DoEvents()
+            Pompuj()
         End If
         Return _Forma
     End Function
+
+    ''' <summary>A few rounds of the message loop: the X server and its window manager answer only then.</summary>
+    Public Sub Pompuj()
+        For i As Integer = 1 To 20
+            Application.DoEvents()
+            Threading.Thread.Sleep(25)
+        Next
+    End Sub
 
     Public Sub Ustaw(ByVal _Nazwa As String, ByVal _Wartosc As String)
         JK_Bibliotekax_4.JK_Rejestry.Rejestr_Zapisz(_Nazwa, _Wartosc)

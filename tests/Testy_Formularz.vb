@@ -50,6 +50,7 @@ Public Class Testy_Formularz
         ' Timer2 refreshes a visible window only.
         Dodaj_Zadanie("Wydruk", "{}")
         _Forma.WindowState = FormWindowState.Minimized
+        Pompuj()
         Zdarzenie("Timer2_Tick")
         Assert.Equal(_Wszystkie, CType(_Forma.DGV_Elem.DataSource, DataTable).Rows.Count)
         Zdarzenie("NotifyIcon1_MouseDoubleClick", New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0))
@@ -126,6 +127,7 @@ Public Class Testy_Formularz
         Assert.True(_Forma.CheckBox_Automat.Checked)
 
         _Forma.WindowState = FormWindowState.Minimized
+        Pompuj()
         Assert.False(_Forma.Visible)
         Zdarzenie("NotifyIcon1_MouseDoubleClick", New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0))
         Assert.True(_Forma.Visible)

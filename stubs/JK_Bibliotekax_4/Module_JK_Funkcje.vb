@@ -48,7 +48,14 @@ Namespace JK_Bibliotekax_4
         End Enum
 
         Public Sub JK_Komunikat(_Tlo_Komunikatu As _Tlo, _Ikona_Komunikatu As _Ikona, _Tytul As String, _Tekst As String, _Dodatkowy As String)
-            MessageBox.Show(_Tekst & If(_Dodatkowy <> "", vbCrLf & _Dodatkowy, ""), _Tytul, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            ' A window of the kind's colour with the text in a read-only box, so that a long result can be read and copied.
+            Using _Okno As New Form With {.Text = _Tytul, .BackColor = Color.MistyRose, .Icon = SystemIcons.Exclamation, .Size = New Size(600, 300), .StartPosition = FormStartPosition.CenterScreen}
+                Dim _OK As New Button With {.Text = "OK", .Dock = DockStyle.Bottom, .DialogResult = DialogResult.OK}
+                _Okno.Controls.Add(New TextBox With {.Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Both, .Dock = DockStyle.Fill, .Text = _Tekst & If(_Dodatkowy <> "", vbCrLf & _Dodatkowy, "")})
+                _Okno.Controls.Add(_OK)
+                _Okno.AcceptButton = _OK
+                _Okno.ShowDialog()
+            End Using
         End Sub
     End Module
 

@@ -27,7 +27,7 @@ Namespace JK_Bibliotekax_4
         End Sub
 
         ' SELECT fields FROM table [WHERE where] [ORDER BY order]; empty table on an error. The configuration database is the same one here.
-        Public Function Tabela_Select(_Pola As String, _Tabela As String, _Where As String, _Order As String, Optional _Baza_Konfiguracyjna As Boolean = False, Optional _Timeout As Integer = 0) As DataTable
+        Public Function Tabela_Select(_Pola As String, _Tabela As String, _Where As String, Optional _Order As String = "", Optional _Baza_Konfiguracyjna As Boolean = False, Optional _Timeout As Integer = 0) As DataTable
             Dim sql As String = "SELECT " & _Pola & " FROM " & _Tabela
             If _Where.Trim <> "" Then sql &= " WHERE " & _Where
             If _Order.Trim <> "" Then sql &= " ORDER BY " & _Order
