@@ -443,7 +443,7 @@ Partial Public Class Form1
     Private Sub DGV_Elem_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles DGV_Elem.CellDoubleClick
         If e.RowIndex < 0 Then Exit Sub
 
-        JK_Komunikat(JK_Funkcje_Graficzne._Tlo.Czerwone, JK_Funkcje_Graficzne._Ikona.Wykrzyknik, "Rezultat", CType(DGV_Elem.Rows(e.RowIndex).Cells(e.ColumnIndex).Value, String), "")
+        JK_Komunikat(JK_Funkcje_Graficzne._Tlo.Czerwone, JK_Funkcje_Graficzne._Ikona.Wykrzyknik, "Rezultat", DGV_Elem.Rows(e.RowIndex).Cells(e.ColumnIndex).Value & "", "")
     End Sub
 
     Private Sub Timer2_Tick(sender As Object, e As EventArgs) Handles Timer2.Tick

@@ -95,8 +95,12 @@ Public Class Testy_Formularz
                                    End Sub
         _Zamykacz.Start()
         Zdarzenie("DGV_Elem_CellDoubleClick", New DataGridViewCellEventArgs(_Forma.DGV_JK_Optima_Cron_JSON.Index, _Wiersz))
-        _Zamykacz.Stop()
         Assert.Contains(_Teksty, Function(t) t.Contains("{""a"":""tekst komórki""}"))
+        ' An empty cell (no end time yet) shows an empty text.
+        _Teksty.Clear()
+        Zdarzenie("DGV_Elem_CellDoubleClick", New DataGridViewCellEventArgs(_Forma.DGV_JK_Optima_Cron_Koniec.Index, _Wiersz))
+        _Zamykacz.Stop()
+        Assert.Contains("Rezultat", _Teksty)
     End Sub
 
     Private Shared Sub Zbierz_Teksty(ByVal _Kontrolka As Control, ByVal _Teksty As List(Of String))
@@ -172,6 +176,30 @@ Public Class Testy_Formularz
         Ustaw("Czy po błędzie próbować ponownie <Tak/Nie>", "Tak")
         Zdarzenie("Form1_Load")
     End Sub
+    <Fact>
+    Public Sub J14_Menu_ustawien_pokazuje_grupy_i_zapisuje_zmiany()
+        Dim _Forma As Form1 = Przygotuj()
+        Dim _Grupy = _Forma.TSMI_Parametry.DropDownItems.Cast(Of ToolStripMenuItem).ToDictionary(Function(m) m.Text)
+        Assert.Equal({"Ogólne", "Obsługa inwentaryzacji", "RO=>r.wew; RO=>PWP, RO=>MM", "Asseco BS", "RW => PW (produkcja Evnelia)", "PW => RW (z cechami)"}, _Grupy.Keys.ToArray())
+        Assert.Equal(46, _Grupy.Values.Sum(Function(m) m.DropDownItems.OfType(Of ToolStripLabel).Count))
+        Dim _Pozycje = _Grupy("Asseco BS").DropDownItems.Cast(Of ToolStripItem).ToList()
+        Dim _Lista = CType(_Pozycje(_Pozycje.FindIndex(Function(i) i.Text = "Czy generować towary do AssecoBS <Tak/Nie>") + 1), ToolStripComboBox)
+        Assert.Equal({"Tak", "Nie"}, _Lista.Items.Cast(Of String).ToArray())
+        _Pozycje = _Grupy("Obsługa inwentaryzacji").DropDownItems.Cast(Of ToolStripItem).ToList()
+        Dim _Pole = CType(_Pozycje(_Pozycje.FindIndex(Function(i) i.Text = "Ile pozycji na 1 AIP") + 1), ToolStripTextBox)
+        Try
+            _Lista.SelectedItem = "Tak"
+            _Pole.Text = "5"
+            Assert.Equal("Tak", Odczytaj("Czy generować towary do AssecoBS <Tak/Nie>"))
+            Assert.Equal("5", Odczytaj("Ile pozycji na 1 AIP"))
+        Finally
+            _Lista.SelectedItem = "Nie"
+            _Pole.Text = "3"
+        End Try
+        Assert.True(_Forma.TSMI_UstawieniaSMTP.Visible And _Forma.TSMI_AutoStart.Visible)
+        Assert.Contains(_Forma.TSMI_UstawieniaSMTP.DropDownItems.Cast(Of ToolStripItem), Function(i) i.Text = "SMTP_Serwer")
+    End Sub
+
     Private Shared Function Program_Konczy_Sie(ByVal _Sekundy As Integer) As Boolean
         Dim _Start As New ProcessStartInfo("mono", "JKOptimaCron.exe") With {.UseShellExecute = False, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
         _Start.EnvironmentVariables("MONO_IOMAP") = "all"

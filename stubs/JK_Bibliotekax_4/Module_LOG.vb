@@ -17,6 +17,8 @@ Namespace JK_Bibliotekax_4
                 If folder.Trim = "" Then folder = _Sciezka_LOG
                 If folder.Trim = "" Then folder = AppDomain.CurrentDomain.BaseDirectory
                 If _Plik.Trim = "" Then _Plik = Format(Now, "yyyy-MM-dd") & ".log"
+                ' Outside Windows a folder such as C:\JK_Optima_Cron\LOG is the same path from the root.
+                If Path.DirectorySeparatorChar = "/"c Then folder = Text.RegularExpressions.Regex.Replace(folder, "^[A-Za-z]:", "").Replace("\", "/")
                 Directory.CreateDirectory(folder)
                 File.AppendAllText(Path.Combine(folder, _Plik), Format(Now, "yyyy-MM-dd HH:mm:ss") & " " & _Tekst & vbCrLf)
             Catch
