@@ -1,7 +1,7 @@
 #!/bin/bash
 # Starts the services the program needs (idempotent): MariaDB on 127.0.0.1:3307
 # (stubs/db/*.sql loaded when the database dbo is missing), SMTP (aiosmtpd, Maildir /tmp/jk_poczta) on 2525, the Asseco BS stand-in on 8089.
-# Argument --od-nowa: drop the databases dbo and cdn and load stubs/db again.
+# Argument --od-nowa: drop the databases dbo and cdn and load stubs/db again; forget what the Asseco BS stand-in accepted.
 set -e
 KAT="$(cd "$(dirname "$0")" && pwd)"
 DANE=/var/tmp/jk_mariadb
@@ -24,6 +24,7 @@ if ! klient -e 'select 1' >/dev/null 2>&1; then
 fi
 if [ "$1" = "--od-nowa" ]; then
   klient -e 'drop database if exists dbo; drop database if exists cdn;'
+  rm -f /tmp/jk_assecobs/*
 fi
 if ! klient -e 'use dbo' 2>/dev/null; then
   for f in "$KAT"/db/*.sql; do klient --default-character-set=utf8mb4 < "$f" || { echo "Błąd w $f" >&2; exit 1; }; done
