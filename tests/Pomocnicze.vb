@@ -27,6 +27,10 @@ Public Module Pomocnicze
             End Using
             ' A long interval keeps the real timers from ticking in the middle of a test.
             Ustaw("Co ile sekund sprawdzać zadania", "3600")
+            ' The Optima folder (with Firmy.txt) is this run's, whatever an earlier run left in the registry.
+            Ustaw("Sciezka_Optima", AppDomain.CurrentDomain.BaseDirectory)
+            ' A tick in this process must not end it.
+            Ustaw("Czy zakończyć program po wykonaniu kolejki <Tak/Nie>", "Nie")
             _Uslugi = True
         End If
         Dim _Forma As Form1 = Global.JK_Optima_Cron.My.MyProject.Forms.Form1
