@@ -14,10 +14,11 @@ Public Class Testy_Formularz
         Assert.True(_Forma.SS_Gorny.Visible And _Forma.SS_Dolny.Visible And _Forma.DGV_Elem.Visible)
         Assert.NotNull(_Forma.NotifyIcon1.Icon)
         ' sprawdz_tabele on a database without the table creates it from sql.txt, and leaves it when present.
+        Dim _Sprawdz_Tabele As Reflection.MethodInfo = GetType(Form1).GetMethod("sprawdz_tabele", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         Sql("drop table if exists JK_Optima_Cron")
-        GetType(Form1).GetMethod("sprawdz_tabele", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(_Forma, Nothing)
+        _Sprawdz_Tabele.Invoke(_Forma, Nothing)
         Dim _ID As Integer = Dodaj_Zadanie("Wydruk", "{}")
-        GetType(Form1).GetMethod("sprawdz_tabele", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(_Forma, Nothing)
+        _Sprawdz_Tabele.Invoke(_Forma, Nothing)
         Dim _Wiersz As DataRow = Zadanie(_ID)
         Assert.False(CBool(_Wiersz("JK_Optima_Cron_Zakonczony")))
         Assert.True(Now.Subtract(CDate(_Wiersz("JK_Optima_Cron_Start"))).TotalMinutes < 5)
@@ -66,7 +67,7 @@ Public Class Testy_Formularz
         _Forma.RadioButton3.Checked = True
         _Forma.Button_Odswiez.PerformClick()
         For Each _ID As Integer In {_Otwarte, _Zakonczone}
-            Dim _Wiersz As Integer = _Forma.DGV_Elem.Rows.Cast(Of DataGridViewRow).First(Function(r) CInt(r.Cells("DGV_JK_Optima_Cron_ID").Value) = _ID).Index
+            Dim _Wiersz As Integer = Wiersz_Siatki(_Forma, _ID)
             Zdarzenie("DGV_Elem_CellClick", New DataGridViewCellEventArgs(_Forma.DGV_Usun_Zadanie.Index, _Wiersz))
         Next
         Dim _Usuniete As DataRow = Zadanie(_Otwarte)
@@ -82,7 +83,7 @@ Public Class Testy_Formularz
         Dim _ID As Integer = Dodaj_Zadanie("Wydruk", "{""a"":""tekst komórki""}")
         _Forma.RadioButton3.Checked = True
         _Forma.Button_Odswiez.PerformClick()
-        Dim _Wiersz As Integer = _Forma.DGV_Elem.Rows.Cast(Of DataGridViewRow).First(Function(r) CInt(r.Cells("DGV_JK_Optima_Cron_ID").Value) = _ID).Index
+        Dim _Wiersz As Integer = Wiersz_Siatki(_Forma, _ID)
         Dim _Teksty As New List(Of String)
         Dim _Zamykacz As New Timer With {.Interval = 300}
         AddHandler _Zamykacz.Tick, Sub()
@@ -102,6 +103,11 @@ Public Class Testy_Formularz
         _Zamykacz.Stop()
         Assert.Contains("Rezultat", _Teksty)
     End Sub
+
+    ''' <summary>Index of the grid row that shows task _ID.</summary>
+    Private Shared Function Wiersz_Siatki(ByVal _Forma As Form1, ByVal _ID As Integer) As Integer
+        Return _Forma.DGV_Elem.Rows.Cast(Of DataGridViewRow).First(Function(r) CInt(r.Cells("DGV_JK_Optima_Cron_ID").Value) = _ID).Index
+    End Function
 
     Private Shared Sub Zbierz_Teksty(ByVal _Kontrolka As Control, ByVal _Teksty As List(Of String))
         _Teksty.Add(_Kontrolka.Text)
