@@ -244,5 +244,7 @@ Public Class Testy_Optima
                      Tekst("select r.TrR_TrNId, r.TrR_FaTyp, n.TrN_TypDokumentu, n.TrN_Bufor, cast(n.TrN_DataDok as char), n.TrN_MagZrdId, n.TrN_MagDocId, " &
                            "(select group_concat(e.TrE_TwrId order by e.TrE_Lp) from cdn.TraElem e where e.TrE_TrNId = n.TrN_TrNID) " &
                            "from cdn.TraNagRelacje r inner join cdn.TraNag n on n.TrN_TrNID = r.TrR_FaId where r.TrR_TrNTyp = 308 and r.TrR_TrNId in (@p0, @p1) order by r.TrR_TrNId, r.TrR_TrRId", _RO1, _RO2))
+        ' Each MM has its own number, though both were numbered in the current year and dated 2024 after.
+        Assert.Equal("2", Tekst("select count(distinct n.TrN_NumerPelny) from cdn.TraNagRelacje r inner join cdn.TraNag n on n.TrN_TrNID = r.TrR_FaId where r.TrR_FaTyp = 312 and r.TrR_TrNId in (@p0, @p1)", _RO1, _RO2))
     End Sub
 End Class

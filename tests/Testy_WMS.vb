@@ -43,10 +43,11 @@ Public Class Testy_WMS
         Dim _GB As Integer = Grupa("GB" & _Z, "", _GA)
         Dim _Twr As Integer = Towar("T" & _Z, _GB)
         Dim _MagD As Integer = CInt(Sql("insert into cdn.Magazyny (Mag_Symbol) values (@p0)", "M" & _Z))
-        Dim _MM As Integer = CInt(Sql("insert into cdn.TraNag (TrN_TypDokumentu, TrN_NumerPelny, TrN_Bufor, TrN_DataOpe, TrN_MagZrdId, TrN_MagDocId, TrN_Opis) values (312, @p0, 0, @p1, 1, @p2, 'opis')", "MM/" & _Z, New Date(2024, 5, 6), _MagD))
-        For i As Integer = 1 To 2
-            Sql("insert into cdn.TraElem (TrE_TrNId, TrE_Lp, TrE_TwrId, TrE_TwrKod, TrE_Jm, TrE_Ilosc) values (@p0, @p1, @p2, @p3, 'szt', 2.5)", _MM, i, _Twr, "T" & _Z)
-        Next
+        ' The MM comes from the queue with no operation date: it is exported with its document date.
+        Dim _Zadanie As Integer = Dodaj_Zadanie("Dodaj_dokumentHA", "{""DDf_Symbol"":""MM"",""TrN_Bufor"":0,""TrN_MagZrdId"":1,""TrN_MagDocId"":" & _MagD & ",""TrN_DataDok"":""2024-05-06""}#" &
+                                                "{""TrE_TwrID"":" & _Twr & ",""TrE_IloscJM"":2.5,""TrE_TwrID"":" & _Twr & ",""TrE_IloscJM"":2.5}#")
+        Z_Licencja(AddressOf Tik)
+        Dim _MM As Integer = CInt(Text.RegularExpressions.Regex.Match(Zadanie(_Zadanie)("JK_Optima_Cron_Rezultat").ToString, """TrN_TrNID"":(\d+)").Groups(1).Value)
 
         For _Przebieg As Integer = 1 To 2
             Tik_Z("Czy generować grupy magazynowe do AssecoBS <Tak/Nie>", "Tak", "Czy generować towary do AssecoBS <Tak/Nie>", "Tak", "Czy generować dokumenty MM do AssecoBS <Tak/Nie>", "Tak",

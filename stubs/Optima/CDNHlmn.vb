@@ -99,7 +99,8 @@ Namespace CDNHlmn
             End Get
         End Property
 
-        ' Number symbol/number/year from the definition set (else the first active one of the document type).
+        ' Number symbol/number/year from the definition set (else the first active one of the document type), counted by the year in the number;
+        ' operation and issue dates not set take the document date.
         Friend Overrides Sub Przed_Zapisem()
             If Not Nowy Then Return
             Dim _Definicja As DataTable = Szim_TSQL.Wybierz(Sesja.Connection, "SELECT DDf_DDfID, DDf_Symbol, DDf_Klasa FROM CDN.DokDefinicje WHERE " &
@@ -108,7 +109,9 @@ Namespace CDNHlmn
             DDfId = CInt(_Definicja.Rows(0)("DDf_DDfID"))
             If TypDokumentu = 0 Then TypDokumentu = CInt(_Definicja.Rows(0)("DDf_Klasa"))
             If DataDok = Date.MinValue Then DataDok = Today
-            NumerNr = CInt(Szim_TSQL.Wybierz(Sesja.Connection, "SELECT IFNULL(MAX(TrN_NumerNr), 0) + 1 FROM CDN.TraNag WHERE TrN_DDfId = @p0 AND YEAR(TrN_DataDok) = @p1", DDfId, DataDok.Year).Rows(0)(0))
+            If DataSprzedazy = Date.MinValue Then DataSprzedazy = DataDok
+            If DataWys = Date.MinValue Then DataWys = DataDok
+            NumerNr = CInt(Szim_TSQL.Wybierz(Sesja.Connection, "SELECT IFNULL(MAX(TrN_NumerNr), 0) + 1 FROM CDN.TraNag WHERE TrN_DDfId = @p0 AND TrN_NumerPelny LIKE CONCAT('%/', @p1)", DDfId, DataDok.Year).Rows(0)(0))
             NumerPelny = _Definicja.Rows(0)("DDf_Symbol") & "/" & NumerNr & "/" & DataDok.Year
             OpeZalID = Sesja.Operator_ID
         End Sub
