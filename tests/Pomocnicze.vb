@@ -5,6 +5,33 @@ Imports JK_Optima_Cron
 ''' <summary>All tests share one database, one registry and the program's one Form1: they run one at a time.</summary>
 <CollectionDefinition("JK", DisableParallelization:=True)>
 Public Class Kolekcja_JK
+    Implements ICollectionFixture(Of Rejestr_Programu)
+End Class
+
+''' <summary>The program's registry key as the run found it: copied before the first test, written back after the last.</summary>
+Public Class Rejestr_Programu
+    Implements IDisposable
+    Private Const Klucz As String = "Software\JK_Optima_Cron"
+    Private ReadOnly _Wartosci As New Dictionary(Of String, (Wartosc As Object, Rodzaj As Microsoft.Win32.RegistryValueKind))
+
+    Public Sub New()
+        Using k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Klucz)
+            For Each _Nazwa As String In k.GetValueNames
+                _Wartosci(_Nazwa) = (k.GetValue(_Nazwa), k.GetValueKind(_Nazwa))
+            Next
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Using k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Klucz)
+            For Each _Nazwa As String In k.GetValueNames.Where(Function(n) Not _Wartosci.ContainsKey(n))
+                k.DeleteValue(_Nazwa)
+            Next
+            For Each _Wartosc In _Wartosci
+                k.SetValue(_Wartosc.Key, _Wartosc.Value.Wartosc, _Wartosc.Value.Rodzaj)
+            Next
+        End Using
+    End Sub
 End Class
 
 Public Module Pomocnicze
