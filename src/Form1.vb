@@ -453,8 +453,11 @@ Partial Public Class Form1
     End Sub
 
     Private Sub NotifyIcon1_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick
+        ' While the window is shown it is still minimized: the hide-on-minimize must not act then.
+        RemoveHandler Me.SizeChanged, AddressOf Form1_SizeChanged
         Me.Show()
         Me.WindowState = FormWindowState.Normal
+        AddHandler Me.SizeChanged, AddressOf Form1_SizeChanged
     End Sub
 
     Private Sub Form1_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
