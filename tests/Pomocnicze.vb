@@ -8,7 +8,8 @@ Public Class Kolekcja_JK
     Implements ICollectionFixture(Of Rejestr_Programu)
 End Class
 
-''' <summary>The program's registry key as the run found it: copied before the first test, written back after the last.</summary>
+''' <summary>The program's registry key as the run found it: copied and set aside before the first test, so that the program
+''' registers its defaults as on a first start; written back after the last.</summary>
 Public Class Rejestr_Programu
     Implements IDisposable
     Private Const Klucz As String = "Software\JK_Optima_Cron"
@@ -18,6 +19,7 @@ Public Class Rejestr_Programu
         Using k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(Klucz)
             For Each _Nazwa As String In k.GetValueNames
                 _Wartosci(_Nazwa) = (k.GetValue(_Nazwa), k.GetValueKind(_Nazwa))
+                k.DeleteValue(_Nazwa)
             Next
         End Using
     End Sub
@@ -54,10 +56,6 @@ Public Module Pomocnicze
             End Using
             ' A long interval keeps the real timers from ticking in the middle of a test.
             Ustaw("Co ile sekund sprawdzać zadania", "3600")
-            ' The Optima folder (with Firmy.txt) is this run's, whatever an earlier run left in the registry.
-            Ustaw("Sciezka_Optima", AppDomain.CurrentDomain.BaseDirectory)
-            ' A tick in this process must not end it.
-            Ustaw("Czy zakończyć program po wykonaniu kolejki <Tak/Nie>", "Nie")
             _Uslugi = True
         End If
         Dim _Forma As Form1 = Global.JK_Optima_Cron.My.MyProject.Forms.Form1
