@@ -254,9 +254,10 @@ Partial Public Class Form1
                             Next
 
                             ' This sets WMS_Inwent_Status only after every item of this AI_ID has
-                            ' been inserted. The WMS_AIP2OPT rows keep the Status value the
-                            ' queries filter on.
+                            ' been inserted. The WMS_AIP2OPT rows read here get the same status, so
+                            ' the next tick does not read them again.
                             Tabela_WykonajPolecenie("update WMS_Inwent_Status set WMS_AI_Status = 'Wczytane do AIP' where WMS_AI_TrnID = " & dr_aip("AI_ID"))
+                            Tabela_WykonajPolecenie("update WMS_AIP2OPT set Status = N'Wczytane do AIP' where (AI_ID = " & dr_aip("AI_ID") & ") and (Status = N'" & Status_Gen_AIP & "')")
                         Next
                     Catch ex As Exception
                         oo()
@@ -470,6 +471,7 @@ Partial Public Class Form1
         Dim sr As StreamReader = New StreamReader(JK_LastChar(My.Application.Info.DirectoryPath, "\") & "sql.txt")
         Dim strSql As String = ""
         strSql = sr.ReadToEnd()
+        sr.Close()
         Dim _Polecenie As String = ""
 
 

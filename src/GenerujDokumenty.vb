@@ -230,9 +230,9 @@ Module GenerujDokumenty
         ' The log gets the raw text. Only the returned copy has its quotes escaped.
         JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("{""success"":false,""results"":{""error"":""" + _Tekst + """}}", "", "Ścieżka do plików LOG")
 
-        ' Apostrophes and double quotes are escaped so that the message text does not end the JSON
-        ' string early.
-        Return "{""success"":false,""results"":{""error"":""" & _Tekst.ToString.Replace("'", "\'").Replace("""", "\""") & """}}"
+        ' Backslashes and double quotes are escaped so that the message text does not end the JSON
+        ' string early. An apostrophe needs no escape in JSON.
+        Return "{""success"":false,""results"":{""error"":""" & _Tekst.ToString.Replace("\", "\\").Replace("""", "\""") & """}}"
     End Function
 
     ''' <summary>
@@ -450,11 +450,12 @@ Module GenerujDokumenty
 
         JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu(_Funkcja_Wolajaca & " (_JSON_Nag = " & _JSON_Nag & ") (_JSON_Elem = " & _JSON_Elem & ")", "", "Ścieżka do plików LOG")
 
-        Dim pom_dane_z_JSON_Nag As ArrayList = dekoduj_dane(_JSON_Nag)
+        ' A header that does not decode to a list (blank or malformed) gets the syntax error below.
+        Dim pom_dane_z_JSON_Nag As ArrayList = TryCast(dekoduj_dane(_JSON_Nag), ArrayList)
 
         ' The check is by position: TrN_TrNID must be the first key and TrN_Bufor the second, e.g.
         ' {"TrN_TrNID":2331,"TrN_Bufor":1}.
-        If (pom_dane_z_JSON_Nag(0)(1).ToString.Trim.ToUpper = "TRN_TRNID" And pom_dane_z_JSON_Nag(1)(1).ToString.Trim.ToUpper = "TRN_BUFOR") Then
+        If pom_dane_z_JSON_Nag IsNot Nothing AndAlso pom_dane_z_JSON_Nag.Count > 1 AndAlso (pom_dane_z_JSON_Nag(0)(1).ToString.Trim.ToUpper = "TRN_TRNID" And pom_dane_z_JSON_Nag(1)(1).ToString.Trim.ToUpper = "TRN_BUFOR") Then
             Dim _Status As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca)
             If _Status = _Odp_OK Then
                 Try
@@ -550,9 +551,10 @@ Module GenerujDokumenty
 
         JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu(_Funkcja_Wolajaca & " (_JSON_Nag = " & _JSON_Nag & ") (_JSON_Elem = " & _JSON_Elem & ")", "", "Ścieżka do plików LOG")
 
-        Dim pom_dane_z_JSON_Nag As ArrayList = dekoduj_dane(_JSON_Nag)
+        ' A header that does not decode to a list (blank or malformed) gets the syntax error below.
+        Dim pom_dane_z_JSON_Nag As ArrayList = TryCast(dekoduj_dane(_JSON_Nag), ArrayList)
 
-        If (pom_dane_z_JSON_Nag(0)(1).ToString.Trim.ToUpper = "TRN_TRNID" And pom_dane_z_JSON_Nag(1)(1).ToString.Trim.ToUpper = "TRN_BUFOR") Then
+        If pom_dane_z_JSON_Nag IsNot Nothing AndAlso pom_dane_z_JSON_Nag.Count > 1 AndAlso (pom_dane_z_JSON_Nag(0)(1).ToString.Trim.ToUpper = "TRN_TRNID" And pom_dane_z_JSON_Nag(1)(1).ToString.Trim.ToUpper = "TRN_BUFOR") Then
             Dim _Status As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca)
             If _Status = _Odp_OK Then
                 Try
@@ -631,9 +633,10 @@ Module GenerujDokumenty
 
         JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu(_Funkcja_Wolajaca & " (_JSON_Nag = " & _JSON_Nag & ") (_JSON_Elem = " & _JSON_Elem & ")", "", "Ścieżka do plików LOG")
 
-        Dim pom_dane_z_JSON_Nag As ArrayList = dekoduj_dane(_JSON_Nag)
+        ' A header that does not decode to a list (blank or malformed) gets the syntax error below.
+        Dim pom_dane_z_JSON_Nag As ArrayList = TryCast(dekoduj_dane(_JSON_Nag), ArrayList)
 
-        If (pom_dane_z_JSON_Nag(0)(1).ToString.Trim.ToUpper = "TRN_TRNID" And pom_dane_z_JSON_Nag(1)(1).ToString.Trim.ToUpper = "TRN_BUFOR") Then
+        If pom_dane_z_JSON_Nag IsNot Nothing AndAlso pom_dane_z_JSON_Nag.Count > 1 AndAlso (pom_dane_z_JSON_Nag(0)(1).ToString.Trim.ToUpper = "TRN_TRNID" And pom_dane_z_JSON_Nag(1)(1).ToString.Trim.ToUpper = "TRN_BUFOR") Then
             Dim _Status As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca)
             If _Status = _Odp_OK Then
                 Try
@@ -819,8 +822,8 @@ Module GenerujDokumenty
                     Next
 
                     ' The recipient is the operator who issued the first listed related document,
-                    ' not this one.
-                    WyslijPoczte(DokumentHaMag, Tablica_ID(0))
+                    ' not this one. A first entry that is not a number gives 0: no mail.
+                    WyslijPoczte(DokumentHaMag, Val(Tablica_ID(0)))
                 End If
 
                 Wylogowanie()
@@ -983,7 +986,8 @@ Module GenerujDokumenty
                     Next
 
                     ' The recipient is the operator who issued the first listed related document.
-                    WyslijPoczte(DokumentHaMag, Tablica_ID(0))
+                    ' A first entry that is not a number gives 0: no mail.
+                    WyslijPoczte(DokumentHaMag, Val(Tablica_ID(0)))
                 End If
 
                 Wylogowanie()

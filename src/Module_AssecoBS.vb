@@ -43,7 +43,7 @@ Module Module_AssecoBS
 
                 strXml = strXml & "<ass:ThorGroupMaterialAddData> " & vbCrLf
                 strXml = strXml & "<ass:Path>MG\GR.PRODUKTOW" & rowrs("sciezka") & "</ass:Path> " & vbCrLf
-                strXml = strXml & "<ass:Description>" & IIf(rowrs("Nazwa").ToString.Trim = "", rowrs("Kod"), rowrs("Nazwa")) & " </ass:Description> " & vbCrLf
+                strXml = strXml & "<ass:Description>" & System.Security.SecurityElement.Escape(IIf(rowrs("Nazwa").ToString.Trim = "", rowrs("Kod"), rowrs("Nazwa")).ToString) & " </ass:Description> " & vbCrLf
                 ' Level is offset by two to match the two segments, MG and GR.PRODUKTOW, that are
                 ' put in front of Path. Poziom 1 is sent as 3.
                 strXml = strXml & "<ass:Level>" & rowrs("Poziom") + 2 & "</ass:Level> " & vbCrLf
@@ -70,11 +70,12 @@ Module Module_AssecoBS
             '---------------------------
             '--        ATRYBUTY       --
             '---------------------------
-            If InStr(wynik, "error: (503) Server Unavailable", CompareMethod.Binary) = 0 And InStr(wynik, "<Status>0</Status>", CompareMethod.Binary) = 0 Then
+            If InStr(wynik, "System.Net.WebException", CompareMethod.Binary) = 0 And InStr(wynik, "<Status>0</Status>", CompareMethod.Binary) = 0 Then
 
 
-                ' This is reached only when the reply contains neither the 503 text nor
-                ' "<Status>0</Status>". The test is a plain substring search over the whole reply.
+                ' This is reached only when a reply came (no WebException text) and it does not
+                ' contain "<Status>0</Status>". The test is a plain substring search over the whole
+                ' reply.
                 Dim wynik_logowania As String = GenerujDokumenty.Logowanie_Do_Optimy("JK_Generowanie_AssecoBS_GR_MAG dodanie atrybutów " & kod_ATR_AssecoBS_Gr_Mag & "...")
                 If wynik_logowania = GenerujDokumenty._Odp_OK Then
 
@@ -177,7 +178,7 @@ Module Module_AssecoBS
                 ' database.
                 strXml = strXml & "<ass:CommunicateDate>" & Format(Now, "yyyy-MM-ddTHH:mm:ss") & "</ass:CommunicateDate> " & vbCrLf
                 strXml = strXml & "<ass:MaterialCode>" & rowrs("Twr_Kod") & "</ass:MaterialCode> " & vbCrLf
-                strXml = strXml & "<ass:Description>" & rowrs("Twr_Nazwa") & "</ass:Description> " & vbCrLf
+                strXml = strXml & "<ass:Description>" & System.Security.SecurityElement.Escape(rowrs("Twr_Nazwa").ToString) & "</ass:Description> " & vbCrLf
                 strXml = strXml & "<ass:Type>TOWAR</ass:Type> " & vbCrLf
                 strXml = strXml & "<ass:Active>1</ass:Active> " & vbCrLf
                 strXml = strXml & "<ass:UM>" & rowrs("Twr_JM") & "</ass:UM> " & vbCrLf
@@ -219,7 +220,7 @@ Module Module_AssecoBS
             '---------------------------
             '--        ATRYBUTY       --
             '---------------------------
-            If InStr(wynik, "error: (503) Server Unavailable", CompareMethod.Binary) = 0 And InStr(wynik, "<Status>0</Status>", CompareMethod.Binary) = 0 Then
+            If InStr(wynik, "System.Net.WebException", CompareMethod.Binary) = 0 And InStr(wynik, "<Status>0</Status>", CompareMethod.Binary) = 0 Then
                 'przepisanie atrybutu 
                 Dim wynik_logowania As String = GenerujDokumenty.Logowanie_Do_Optimy("JK_Generowanie_AssecoBS_TWR dodanie atrybutów " & kod_ATR_AssecoBS_TWR & "...")
                 ' When login fails, nothing is marked, so every product in this batch is sent
@@ -313,7 +314,8 @@ Module Module_AssecoBS
                 strXml = strXml & "<ass:DocDate>" & Format(rowrs("Trn_DataOpe"), "yyyy-MM-ddT00:00:00") & "</ass:DocDate> " & vbCrLf
                 strXml = strXml & "<ass:Warehouse>" & rowrs("Mag_D") & "</ass:Warehouse> " & vbCrLf
                 ' The description joins the document number and id, a line break, and TrN_Opis.
-                strXml = strXml & "<ass:Description>generuję MM: " & rowrs("TrN_NumerPelny") & " (id:" & rowrs("TrN_TrnID") & ")" & vbCrLf & rowrs("TrN_Opis") & "</ass:Description> " & vbCrLf
+                ' Names and descriptions are free text, so their XML characters (&, <) are escaped.
+                strXml = strXml & "<ass:Description>" & System.Security.SecurityElement.Escape("generuję MM: " & rowrs("TrN_NumerPelny") & " (id:" & rowrs("TrN_TrnID") & ")" & vbCrLf & rowrs("TrN_Opis")) & "</ass:Description> " & vbCrLf
                 strXml = strXml & "<ass:RelatedWarehouse>" & rowrs("Mag_Z") & "</ass:RelatedWarehouse> " & vbCrLf
 
                 strXml = strXml & "<ass:DeliveryDate>" & Format(rowrs("Trn_DataOpe"), "yyyy-MM-ddT00:00:00") & "</ass:DeliveryDate> " & vbCrLf
@@ -351,7 +353,7 @@ Module Module_AssecoBS
             '---------------------------
             '--        ATRYBUTY       --
             '---------------------------
-            If InStr(wynik, "error: (503) Server Unavailable", CompareMethod.Binary) = 0 And InStr(wynik, "<Status>0</Status>", CompareMethod.Binary) = 0 Then
+            If InStr(wynik, "System.Net.WebException", CompareMethod.Binary) = 0 And InStr(wynik, "<Status>0</Status>", CompareMethod.Binary) = 0 Then
                 'przepisanie atrybutu 
                 Dim wynik_logowania As String = GenerujDokumenty.Logowanie_Do_Optimy("JK_Generowanie_AssecoBS_MM dodanie atrybutów " & kod_ATR_AssecoBS_Dok & "...")
                 If wynik_logowania = GenerujDokumenty._Odp_OK Then
@@ -451,8 +453,9 @@ Module Module_AssecoBS
             Return responseFromServer
 
         Catch ex As System.Net.WebException
-            ' Only WebException is caught, and its text is returned as if it were the reply. The
-            ' 503 test in the callers matches this exception text. Any other exception type
+            ' Only WebException is caught, and its text is returned in place of the reply. The
+            ' callers find the exception's type name in it and mark nothing, whether the service
+            ' answered 503 or 500, refused the connection or timed out. Any other exception type
             ' reaches the caller.
             Return ex.ToString
         End Try

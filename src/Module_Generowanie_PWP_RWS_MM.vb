@@ -108,7 +108,9 @@ Module Module_Generowanie_PWP_RWS_MM
                                         mDokMagTP.DataWys = mDok.DataDok
                                         JK_OPT_Sesja.Save()
                                         LOG_Zapisz_do_LOGu("Przekształcono RO do PWP i zatwierdzono, PWP: " & mDokMagTP.NumerPelny & " z datą dok. " & Format(mDokMagTP.DataDok, "yyyy-MM-dd"), "", "Ścieżka do plików LOG")
+                                    End If
 
+                                        ' The MM is generated whether or not the PWP held products.
                                         Dim mSerwisR As CDNHlmn.SerwisHaMag = JK_OPT_Sesja.CreateObject("CDN.SerwisHaMag")
                                         Dim mRSR As ADODB.Recordset = JK_OPT_Sesja.CreateObject("ADODB.Recordset")
                                         mRSR.Open("select ID= " & mDok.ID, JK_OPT_Sesja.Connection, 3, 3, 1)
@@ -132,7 +134,6 @@ Module Module_Generowanie_PWP_RWS_MM
                                             JK_OPT_Sesja.Save()
                                             LOG_Zapisz_do_LOGu("Przekształcono RO do MM i zatwierdzono, MM: " & mDokMM.NumerPelny & " z datą dok. " & Format(mDokMM.DataDok, "yyyy-MM-dd"), "", "Ścieżka do plików LOG")
                                         End If
-                                    End If
                                 Else 'Nie ma towarów złożonych, tylko zwykła relokacja MM.
                                     LOG_Zapisz_do_LOGu("Brak towarów złożonych, pomijam generowanie PWP.", "", "Ścieżka do plików LOG")
 
@@ -181,6 +182,7 @@ Module Module_Generowanie_PWP_RWS_MM
                     Next
                     Wylogowanie()
                 Catch ex As Exception
+                    LOG_Zapisz_do_LOGu("Błąd! (Module_Generowanie_PWP_RWS_MM)(ex) => " & ex.Message, "", "Ścieżka do plików LOG")
                     Wylogowanie()
                 End Try
             Else

@@ -195,7 +195,7 @@ Module Module_Generowanie_PW_RW_cechy
                                 Next
 
                                 'Pobranie ceny wyciągniętej p przez kolektor z dokumentu RW. Potem ta cena zostanie przypisana do Ceny (WartoscNetto)
-                                JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW = CType(JK_OPT_Elem_PW.WartoscNetto, Double)
+                                JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW = CType(JK_OPT_Elem_PW.WartoscNetto, Double) / CDbl(JK_Zawartosc_dzialania(1))
 
                                 'Generuj element RW
 
@@ -204,8 +204,10 @@ Module Module_Generowanie_PW_RW_cechy
                                 ' The item on this side is found by EAN from field 0, trimmed and
                                 ' with quotes doubled, not by the lot match used above.
                                 JK_OPT_Elem_RW.Towar = JK_OPT_Sesja.CreateObject("CDN.Towary").Item("Twr_EAN = '" & JK_Zawartosc_dzialania(0).Trim.Replace("'", "''") & "'")
-                                ' Both prices take the net value read from the other element after
-                                ' its lot was set.
+                                ' This element and its new lot take the scanned quantity from field 1.
+                                JK_OPT_Elem_RW.Ilosc = CDbl(JK_Zawartosc_dzialania(1))
+                                ' Both prices take the unit price: the net value read from the other
+                                ' element after its lot was set, over the scanned quantity.
                                 JK_OPT_Elem_RW.Cena0 = CType(JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW, Decimal)
                                 JK_OPT_Elem_RW.CenaT = CType(JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW, Decimal)
 

@@ -154,17 +154,16 @@ Module Module_Generowanie_RW_PW
                                         ' are issued on RW documents, but every component is
                                         ' priced.
                                         If _SkladRecepturySQL_PrzeliczCene_Pozycja("Twr_Typ") = 0 Then
-                                            ' The sum covers the whole line quantity, not one
-                                            ' unit. For example, 2 per batch of 10 at 5.00 with a
-                                            ' line of 5 gives 2 * 5.00 / 10 * 5 = 5.00.
-                                            _SuumaCeny += _SkladRecepturySQL_PrzeliczCene_Pozycja("PdS_Ilosc") * _SkladRecepturySQL_PrzeliczCene_Pozycja("Twr_KosztUslugi") / (_SkladRecepturySQL.Rows(0).Item("PdR_Ilosc")) * _RW_Pozycja_Linia(2)
+                                            ' The sum is the cost of one unit, the PW element's
+                                            ' price. For example, 2 per batch of 10 at 5.00 gives
+                                            ' 2 * 5.00 / 10 = 1.00.
+                                            _SuumaCeny += _SkladRecepturySQL_PrzeliczCene_Pozycja("PdS_Ilosc") * _SkladRecepturySQL_PrzeliczCene_Pozycja("Twr_KosztUslugi") / (_SkladRecepturySQL.Rows(0).Item("PdR_Ilosc"))
                                         Else
                                             Dim _ProdTwrCeny As DataTable = Tabela_Select("TwC_Wartosc", "CDN.TwrCeny", "(TwC_TwCNumer = 1) AND (TwC_TwrID = " & _SkladRecepturySQL_PrzeliczCene_Pozycja("twr_twrid") & ")")
                                             ' If the component has no price number 1 row, Rows(0)
-                                            ' throws. The file then stays unmoved, and documents
-                                            ' already saved for its lines are created again on the
-                                            ' next run.
-                                            _SuumaCeny += _SkladRecepturySQL_PrzeliczCene_Pozycja("PdS_Ilosc") * _ProdTwrCeny.Rows(0).Item("TwC_Wartosc") / (_SkladRecepturySQL.Rows(0).Item("PdR_Ilosc")) * _RW_Pozycja_Linia(2)
+                                            ' throws. The documents already saved for the file's
+                                            ' lines stay, and the file is moved all the same.
+                                            _SuumaCeny += _SkladRecepturySQL_PrzeliczCene_Pozycja("PdS_Ilosc") * _ProdTwrCeny.Rows(0).Item("TwC_Wartosc") / (_SkladRecepturySQL.Rows(0).Item("PdR_Ilosc"))
                                         End If
                                     Next
                                     _Element.Cena0 = _SuumaCeny
@@ -192,7 +191,9 @@ Module Module_Generowanie_RW_PW
                             Next
 
                             LOG_Zapisz_do_LOGu("Przenoszenie pliku: " + JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
-                            ' The move is reached only when every line saved without an exception.
+                            ' File.Move throws if the target exists, so an earlier archived file with
+                            ' the same name is deleted first.
+                            If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString) Then File.Delete(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
                             File.Move(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString, JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
 
                             LOG_Zapisz_do_LOGu("Przeniesiono plik: " + JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
@@ -201,6 +202,12 @@ Module Module_Generowanie_RW_PW
                         Catch ex As Exception
                             oo()
                             LOG_Zapisz_do_LOGu("Błąd! Generowanie (RW => PW)(1)... " + ex.Message)
+                            ' Each line's documents are saved as it goes, so a file that failed on a
+                            ' line is archived too: the next run must not make its lines again.
+                            If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString) Then
+                                If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString) Then File.Delete(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
+                                File.Move(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString, JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
+                            End If
                         End Try
 
                     Next

@@ -69,9 +69,11 @@ Module Module_OPT
                     _Form.ComboBox_Bazy_Wielofirmowosc.Items.Add(_Baza("Baz_Nazwa") & ";" & _Baza("Baz_NazwaBazy"))
                     _Form.Application.DoEvents()
                 Next
+                If _Form.ComboBox_Bazy_Wielofirmowosc.Items.Count > 0 Then _Form.ComboBox_Bazy_Wielofirmowosc.SelectedIndex = 0
             End If
         Catch ex As Exception
             oo()
+            JK_Progres_Ukryj(_Progress)
         End Try
     End Sub
     '------------------------------------------------------------
@@ -218,8 +220,9 @@ Module Module_OPT
     '------------------------------------------------------------
     Public Sub Wylogowanie()
         ' Exceptions are swallowed so logout never throws. The next login creates a fresh
-        ' Application.
+        ' Application, and the !NIEOKREŚLONY! customer of this login is not reused.
         Try
+            JK_OPT_Nieokreslony = Nothing
             JK_OPT_Login = Nothing
             JK_OPT_Application.UnlockApp()
             JK_OPT_Application = Nothing
@@ -232,8 +235,8 @@ Module Module_OPT
     'region - Subroutine : Użyj kontrahenta: !NIEOKREŚLONY!
     '------------------------------------------------------------
     Public Function JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe As Boolean, _Dodatkowe As String, _NIP As String, _Nazwa As String, _KodPocztowy As String, _Miasto As String, _Ulica As String)
-        ' The !NIEOKREŚLONY! customer is loaded once per process and cached. Every later call
-        ' returns the same object.
+        ' The !NIEOKREŚLONY! customer is loaded once per login and cached. Every later call
+        ' before Wylogowanie returns the same object.
         If IsNothing(JK_OPT_Nieokreslony) Then
             Dim _Sesja = JK_OPT_Login.CreateSession
             JK_OPT_Nieokreslony = _Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")

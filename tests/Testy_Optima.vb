@@ -143,10 +143,13 @@ Public Class Testy_Optima
         Try
             Dim _Element As String = "#{""TrE_TwrID"":" & Towar("A") & "}#"
             Dim _Definicja = Dodaj_Zadanie("Dodaj_dokumentHA", "{""DDf_Symbol"":""BRAK" & k & """}" & _Element)
-            Dim _Towar = Dodaj_Zadanie("Dodaj_Atrybuty_Towaru", "{""Filtr_Towaru"":""Twr_Kod = 'BRAK" & k & "'""}")
+            Dim _Towar = Dodaj_Zadanie("Dodaj_Atrybuty_Towaru", "{""Filtr_Towaru"":""Twr_Kod = 'BRAK\\" & k & "'""}")
+            Dim _Naglowek = Dodaj_Zadanie("Koryguj_dokumentHA", "{""TrN_TrNID"":1}" & _Element)
             Z_Licencja(AddressOf Tik)
-            Assert.StartsWith("{""success"":false,""results"":{""error"":""Brak rekordu: DDf_Nieaktywna = 0 and DDf_Symbol=\'BRAK" & k, Zadanie(_Definicja)("JK_Optima_Cron_Rezultat"))
-            Assert.Equal("{""success"":false,""results"":{""error"":""Brak towaru! (filtr: Twr_Kod = \'BRAK" & k & "\')""}}", Zadanie(_Towar)("JK_Optima_Cron_Rezultat"))
+            Assert.StartsWith("{""success"":false,""results"":{""error"":""Brak rekordu: DDf_Nieaktywna = 0 and DDf_Symbol='BRAK" & k, Zadanie(_Definicja)("JK_Optima_Cron_Rezultat"))
+            ' The error text is a JSON string: its backslash is escaped, its apostrophes are not.
+            Assert.Equal("{""success"":false,""results"":{""error"":""Brak towaru! (filtr: Twr_Kod = 'BRAK\\" & k & "')""}}", Zadanie(_Towar)("JK_Optima_Cron_Rezultat"))
+            Assert.StartsWith("{""success"":false,""results"":{""error"":""Zła składnia pierwszego członu", Zadanie(_Naglowek)("JK_Optima_Cron_Rezultat"))
             Ustaw("Nakladka_Operator", "NIKT" & k)
             Dim _Zadanie = Wykonaj("Dodaj_dokumentHA", "{""DDf_Symbol"":""RW""}" & _Element)
             Assert.Equal("{""success"":false,""results"":{""error"":""BŁĄD logowania do Optimy! (1 z 10) Brak operatora NIKT" & k & """}}", _Zadanie("JK_Optima_Cron_Rezultat"))
@@ -168,17 +171,26 @@ Public Class Testy_Optima
             Wstaw("cdn.ProdSkladniki (PdS_PdRId, PdS_TwrId, PdS_MagId, PdS_Ilosc)", _Receptura, s(0), s(1), s(2))
             Wstaw("cdn.TwrCeny (TwC_TwrID, TwC_TwCNumer, TwC_Wartosc)", s(0), 1, s(3))
         Next
-        File.WriteAllText(Path.Combine(_We, "a.txt"), "1,P" & k & ",5,MAGAZYN" & vbCrLf & "2,P" & k & ",10,MAGAZYN" & vbCrLf)
+        ' Product Q's recipe holds a component with no price: its line fails after its documents were saved.
+        Dim _Q = Towar("Q", "Q" & k, 1), _Receptura_Q = Wstaw("cdn.ProdReceptury (PdR_TwrId, PdR_Ilosc)", _Q, 1)
+        Wstaw("cdn.ProdSkladniki (PdS_PdRId, PdS_TwrId, PdS_MagId, PdS_Ilosc)", _Receptura_Q, Towar("C4"), _M1, 1)
+        File.WriteAllText(Path.Combine(_We, "a.txt"), "1,P" & k & ",5,MAGAZYN" & vbCrLf & "2,P" & k & ",10,MAGAZYN" & vbCrLf & "3,Q" & k & ",1,MAGAZYN" & vbCrLf)
         File.WriteAllText(Path.Combine(_We, "b.txt"), "1,BEZ" & k & ",2,MAGAZYN" & vbCrLf)
+        ' An earlier file of the same name in the archive folder does not keep b.txt back.
+        File.WriteAllText(Path.Combine(_Wy, "b.txt"), "")
         Ustaw("Scieżka do plików z kolektorów (produkcja Evnelia)", _We)
         Ustaw("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)", _Wy)
         Ustaw("Symbol dokumentu RW", "RW")
         Ustaw("Symbol dokumentu PW", "PW")
         Ustaw("Dokumenty RW / PW do bufora <Tak/Nie>", "Nie")
+        ' The second run finds no file left: no document is made twice.
+        Z_Licencja(AddressOf Module_Generowanie_RW_PW.JK_Generowanie_RW_PW_Produkcja)
         Z_Licencja(AddressOf Module_Generowanie_RW_PW.JK_Generowanie_RW_PW_Produkcja)
 
+        ' The PW price is the recipe's cost of one unit: (2 * 3 + 5 * 1 + 1 * 10 + 1 * 4) / 10.
         Dim _Dokumenty As String = "select left(n.TrN_NumerPelny, 3), n.TrN_Bufor, n.TrN_MagZrdId, e.TrE_TwrId, e.TrE_Ilosc, e.TrE_Cena0 from cdn.TraElem e inner join cdn.TraNag n on n.TrN_TrNID = e.TrE_TrNId where e.TrE_TwrId in "
-        Assert.Equal("PW/|0|1|" & _P & "|5.0000|12.50;PW/|0|1|" & _P & "|10.0000|25.00", Tekst(_Dokumenty & "(@p0) order by e.TrE_TrEID", _P))
+        Assert.Equal("PW/|0|1|" & _P & "|5.0000|2.50;PW/|0|1|" & _P & "|10.0000|2.50", Tekst(_Dokumenty & "(@p0) order by e.TrE_TrEID", _P))
+        Assert.Equal("PW/|1|1|" & _Q & "|1.0000|0.00", Tekst(_Dokumenty & "(@p0)", _Q))
         Assert.Equal(String.Format("RW/|0|{0}|{2}|1.0000|0.00;RW/|0|{0}|{3}|2.5000|0.00;RW/|0|{1}|{4}|0.5000|0.00;RW/|0|{0}|{2}|2.0000|0.00;RW/|0|{0}|{3}|5.0000|0.00;RW/|0|{1}|{4}|1.0000|0.00", _M1, _M2, _C1, _C2, _C3),
                      Tekst(_Dokumenty & "(@p0, @p1, @p2) order by e.TrE_TrEID", _C1, _C2, _C3))
         Assert.Equal("PW/|0|1|" & _Bez & "|2.0000|0.00", Tekst(_Dokumenty & "(@p0)", _Bez))
@@ -220,7 +232,8 @@ Public Class Testy_Optima
             "from cdn.TraElem e inner join cdn.TraNag n on n.TrN_TrNID = e.TrE_TrNId inner join cdn.TraSElemDost d on d.TsD_TrEId = e.TrE_TrEID where e.TrE_TwrId = @p0 and n.TrN_TypDokumentu = @p1"
         Assert.Equal("304|0|3.0000|0.00|0|3.0000|SUR" & k & "|S2|0", Tekst(_Dokumenty, _R, 304))
         Assert.Equal(_Dostawy(1).ToString, Tekst("select TsD_TrSIdDost from cdn.TraSElemDost d inner join cdn.TraElem e on e.TrE_TrEID = d.TsD_TrEId where e.TrE_TwrId = @p0 and d.TsD_TrSIdDost <> d.TsD_TsDId", _R))
-        Assert.Equal("303|0|1.0000|18.00|1|1.0000|PROD" & k & "|S2|2", Tekst(_Dokumenty, _P, 303))
+        ' The receipt takes the scanned quantity at the issue's unit price (18.00 / 3).
+        Assert.Equal("303|0|3.0000|6.00|1|3.0000|PROD" & k & "|S2|2", Tekst(_Dokumenty, _P, 303))
         Assert.Equal({Path.Combine(_We, "b.PWP_RWS")}, Directory.GetFiles(_We))
         Assert.Equal({Path.Combine(_Wy, "a.PWP_RWS")}, Directory.GetFiles(_Wy))
         Directory.Delete(Path.GetDirectoryName(_We), True)

@@ -33,18 +33,21 @@ Public Class Testy_WMS
         Assert.Equal(31.5D, CDec(_Pozycje("suma")))
         Assert.Equal(3, CInt(_Pozycje("lp")))
         Assert.Equal("Wczytane do AIP", Wiersze("select WMS_AI_Status from WMS_Inwent_Status where WMS_AI_TrnID = @p0", _AI).Rows(0)(0).ToString)
+        ' A second pass finds no rows of that status left, so no sheet is made again.
+        Tik_Z("Czy generować AIP <Tak/Nie>", "Tak", "Ile pozycji na 1 AIP", "3", "Status generowania AIP", _Status)
+        Assert.Equal(3, CInt(Wiersze("select count(*) from cdn.PodArkuszInwenNag where PAI_TrNId = @p0", _AI).Rows(0)(0)))
     End Sub
 
     <Fact>
     Public Sub J12_Eksport_grup_towarow_i_MM_raz()
         Przygotuj()
         Atrybut(1) : Atrybut(4)
-        Dim _GA As Integer = Grupa("GA" & _Z, "Grupa Ą " & _Z, 0)
+        Dim _GA As Integer = Grupa("GA" & _Z, "Grupa Ą & <B> " & _Z, 0)
         Dim _GB As Integer = Grupa("GB" & _Z, "", _GA)
         Dim _Twr As Integer = Towar("T" & _Z, _GB)
         Dim _MagD As Integer = CInt(Sql("insert into cdn.Magazyny (Mag_Symbol) values (@p0)", "M" & _Z))
         ' The MM comes from the queue with no operation date: it is exported with its document date.
-        Dim _Zadanie As Integer = Dodaj_Zadanie("Dodaj_dokumentHA", "{""DDf_Symbol"":""MM"",""TrN_Bufor"":0,""TrN_MagZrdId"":1,""TrN_MagDocId"":" & _MagD & ",""TrN_DataDok"":""2024-05-06""}#" &
+        Dim _Zadanie As Integer = Dodaj_Zadanie("Dodaj_dokumentHA", "{""DDf_Symbol"":""MM"",""TrN_Bufor"":0,""TrN_MagZrdId"":1,""TrN_MagDocId"":" & _MagD & ",""TrN_DataDok"":""2024-05-06"",""Trn_Opis"":""Opis & <uwagi>""}#" &
                                                 "{""TrE_TwrID"":" & _Twr & ",""TrE_IloscJM"":2.5,""TrE_TwrID"":" & _Twr & ",""TrE_IloscJM"":2.5}#")
         Z_Licencja(AddressOf Tik)
         Dim _MM As Integer = CInt(Text.RegularExpressions.Regex.Match(Zadanie(_Zadanie)("JK_Optima_Cron_Rezultat").ToString, """TrN_TrNID"":(\d+)").Groups(1).Value)
@@ -55,13 +58,14 @@ Public Class Testy_WMS
                   "Filtr SQL dokumentów MM do wysyłki do AssecoBS", " Trn_Bufor = 0 and TrN_TrNID = " & _MM & " ")
             ' The stand-in holds each record once, so the second pass sent nothing.
             Dim _GrA As XElement = Przyjety("ThorGroupMaterialAdd", "Path", Prefiks & "\GA" & _Z)
-            Assert.Equal({Prefiks, "3", "Grupa Ą " & _Z}, {_GrA.Element(A + "ParentPath").Value, _GrA.Element(A + "Level").Value, _GrA.Element(A + "Description").Value.Trim})
+            Assert.Equal({Prefiks, "3", "Grupa Ą & <B> " & _Z}, {_GrA.Element(A + "ParentPath").Value, _GrA.Element(A + "Level").Value, _GrA.Element(A + "Description").Value.Trim})
             Dim _GrB As XElement = Przyjety("ThorGroupMaterialAdd", "Path", Prefiks & "\GA" & _Z & "\GB" & _Z)
             Assert.Equal({Prefiks & "\GA" & _Z, "4", "GB" & _Z}, {_GrB.Element(A + "ParentPath").Value, _GrB.Element(A + "Level").Value, _GrB.Element(A + "Description").Value.Trim})
             Dim _T As XElement = Przyjety("WMS_MATERIAL_MODIFY", "MaterialCode", "T" & _Z)
-            Assert.Equal({"0.06000000", Prefiks & "\GA" & _Z & "\GB" & _Z, "szt", "1.2500"}, {_T.Element(A + "Volume").Value, _T.Element(A + "GroupCode").Value, _T.Element(A + "UM").Value, _T.Element(A + "Weight").Value})
+            Assert.Equal({"0.06000000", Prefiks & "\GA" & _Z & "\GB" & _Z, "szt", "1.2500", "Towar O'Neil & <Syn> T" & _Z}, {_T.Element(A + "Volume").Value, _T.Element(A + "GroupCode").Value, _T.Element(A + "UM").Value, _T.Element(A + "Weight").Value, _T.Element(A + "Description").Value})
             Dim _D As XElement = Przyjety("WMS_DOC_CREATE", "DocId", _MM.ToString)
             Assert.Equal({"M" & _Z, "MAGAZYN", "2024-05-06T00:00:00"}, {_D.Element(A + "Warehouse").Value, _D.Element(A + "RelatedWarehouse").Value, _D.Element(A + "DocDate").Value})
+            Assert.EndsWith("Opis & <uwagi>", _D.Element(A + "Description").Value)
             Assert.Equal({"1 T" & _Z & " 2.5000", "2 T" & _Z & " 2.5000"}, _D.Descendants(A + "WMSDocLines").Select(Function(l) l.Element(A + "No").Value & " " & l.Element(A + "MaterialCode").Value & " " & l.Element(A + "Quantity").Value))
         Next
         ' Each sent item carries the attribute once, its value the send time.
@@ -79,6 +83,8 @@ Public Class Testy_WMS
         Dim _Dobry As Integer = Towar("T" & _Z, 0)
         Dim _Pusty As Integer = Towar("", 0)
         Try
+            ' A send that gets no reply (here a refused connection) marks nothing either.
+            Tik_Z("Czy generować towary do AssecoBS <Tak/Nie>", "Tak", "Filtr SQL towarów do wysyłki do AssecoBS", " Twr_TwrID = " & _Dobry & " ", "Adres do API AssecoBS dla towarów", "http://127.0.0.1:1/WMS_MATERIAL_MODIFY")
             ' The module logs into the folder of the setting it names ("Ścieżka do plików LOG").
             Tik_Z("Czy generować towary do AssecoBS <Tak/Nie>", "Tak", "Filtr SQL towarów do wysyłki do AssecoBS", " Twr_TwrID in (" & _Dobry & ", " & _Pusty & ") ", "Ścieżka do plików LOG", "/tmp/jk_log_wms")
             Assert.Equal(0, CInt(Wiersze("select count(*) from cdn.TwrAtrybuty where TwA_TwrId in (@p0, @p1)", _Dobry, _Pusty).Rows(0)(0)))
@@ -89,9 +95,9 @@ Public Class Testy_WMS
         End Try
     End Sub
 
-    ' One tick behind the licence with the given settings (name, value, …) and the addresses of the stand-in; the settings are put back after.
+    ' One tick behind the licence with the addresses of the stand-in and the given settings (name, value, …), which come after; the settings are put back, the last first.
     Private Sub Tik_Z(ParamArray _Ustawienia() As String)
-        _Ustawienia = _Ustawienia.Concat({"Adres do API AssecoBS dla grup magazynowych", "http://127.0.0.1:8089/ThorGroupMaterialAdd", "Adres do API AssecoBS dla towarów", "http://127.0.0.1:8089/WMS_MATERIAL_MODIFY", "Adres do API AssecoBS dla dokumentów MM", "http://127.0.0.1:8089/WMS_DOC_CREATE"}).ToArray
+        _Ustawienia = {"Adres do API AssecoBS dla grup magazynowych", "http://127.0.0.1:8089/ThorGroupMaterialAdd", "Adres do API AssecoBS dla towarów", "http://127.0.0.1:8089/WMS_MATERIAL_MODIFY", "Adres do API AssecoBS dla dokumentów MM", "http://127.0.0.1:8089/WMS_DOC_CREATE"}.Concat(_Ustawienia).ToArray
         Dim _Stare As New List(Of String)
         For i As Integer = 0 To _Ustawienia.Length - 1 Step 2
             _Stare.Add(Odczytaj(_Ustawienia(i)))
@@ -100,7 +106,7 @@ Public Class Testy_WMS
         Try
             Z_Licencja(AddressOf Tik)
         Finally
-            For i As Integer = 0 To _Ustawienia.Length - 1 Step 2
+            For i As Integer = _Ustawienia.Length - 2 To 0 Step -2
                 Ustaw(_Ustawienia(i), _Stare(i \ 2))
             Next
         End Try
@@ -108,7 +114,7 @@ Public Class Testy_WMS
 
     Private Function Towar(_Kod As String, _GIDGrupy As Integer) As Integer
         Return CInt(Sql("insert into cdn.Towary (Twr_Kod, Twr_Nazwa, Twr_EAN, Twr_TwGGIDNumer, Twr_JMDlugCm, Twr_JMSzerCm, Twr_JMWysCm, Twr_WagaKG) values (@p0, @p1, @p2, @p3, 50, 40, 30, 1.25)",
-                        _Kod, "Towar O'Neil " & _Kod, "590" & _Kod, _GIDGrupy))
+                        _Kod, "Towar O'Neil & <Syn> " & _Kod, "590" & _Kod, _GIDGrupy))
     End Function
 
     ' A group under the parent's GIDNumer; its own GIDNumer is its ID.

@@ -41,7 +41,9 @@ Namespace SqlServer_MariaDB
         End Function
 
         Public Function Otworz(polaczenie As String) As MySqlConnection
-            Dim cn As New MySqlConnection(polaczenie)
+            ' The server runs with NO_BACKSLASH_ESCAPES, as SQL Server reads a backslash: parameters
+            ' must not escape it either.
+            Dim cn As New MySqlConnection(New MySqlConnectionStringBuilder(polaczenie) With {.NoBackslashEscapes = True}.ConnectionString)
             cn.Open()
             Return cn
         End Function
