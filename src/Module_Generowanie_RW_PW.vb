@@ -190,25 +190,22 @@ Module Module_Generowanie_RW_PW
                                 JK_OPT_Sesja.Save(True)
                             Next
 
+                        Catch ex As Exception
+                            oo()
+                            LOG_Zapisz_do_LOGu("Błąd! Generowanie (RW => PW)(1)... " + ex.Message)
+                        End Try
+
+                        ' Each line's documents are saved as it goes, so a file that failed on a line is
+                        ' archived too: the next run must not make its lines again. File.Move throws if
+                        ' the target exists, so an earlier archived file with the same name is deleted
+                        ' first.
+                        If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString) Then
                             LOG_Zapisz_do_LOGu("Przenoszenie pliku: " + JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
-                            ' File.Move throws if the target exists, so an earlier archived file with
-                            ' the same name is deleted first.
                             If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString) Then File.Delete(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
                             File.Move(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString, JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
 
                             LOG_Zapisz_do_LOGu("Przeniesiono plik: " + JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
-
-
-                        Catch ex As Exception
-                            oo()
-                            LOG_Zapisz_do_LOGu("Błąd! Generowanie (RW => PW)(1)... " + ex.Message)
-                            ' Each line's documents are saved as it goes, so a file that failed on a
-                            ' line is archived too: the next run must not make its lines again.
-                            If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString) Then
-                                If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString) Then File.Delete(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
-                                File.Move(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString, JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
-                            End If
-                        End Try
+                        End If
 
                     Next
 
