@@ -207,7 +207,7 @@ Partial Public Class Form1
         TSL_Status.Visible = True
         TSL_Status.Text = "Start generowania / przetwarzania..."
         Try
-            Dim WMS_AIP2OPT_DT As DataTable
+            Dim JK_Optima_Cron_DT As DataTable
 
 
             If _Czy_Wersja_Demo = False Then
@@ -301,22 +301,21 @@ Partial Public Class Form1
 
             If _Czy_Wersja_Demo = False Then
                 If Rejestr_Odczytaj("Czy generować (RO=>r.wew; RO=>PWP, RO=>MM) <Tak/Nie>").ToString.Trim.ToUpper = "TAK" Then
-                    Licznik_Jajka += 1
+                    Licznik_Cykli += 1
                     ' This counts only the ticks on which this option is enabled. The conversion
                     ' runs when the count equals the setting and then restarts from 0. With the
                     ' default 20 cycles and a 10 s check, that is every 200 s.
-                    If Licznik_Jajka = CInt(Rejestr_Odczytaj("Co ile cykli sprawdzania zadań przekształacać dokumenty (RO=>r.wew; RO=>PWP, RO=>MM)").ToString) Then
+                    If Licznik_Cykli = CInt(Rejestr_Odczytaj("Co ile cykli sprawdzania zadań przekształacać dokumenty (RO=>r.wew; RO=>PWP, RO=>MM)").ToString) Then
                         NotifyIcon1.ShowBalloonTip(1000, "JK Optima Cron", vbCrLf & "Sprawdzam czy jest coś do wykonania...", ToolTipIcon.Info)
-                        JK_Generowanie_RO(Licznik_Jajka)
-                        Licznik_Jajka = 0
+                        JK_Generowanie_RO(Licznik_Cykli)
+                        Licznik_Cykli = 0
                     End If
                 End If
             End If
-            ' Unfinished tasks are read only after the generators above have run. The variable
-            ' holds the task queue here.
-            WMS_AIP2OPT_DT = Tabela_Select("*", "JK_Optima_Cron", "JK_Optima_Cron_Zakonczony = 0", "")
+            ' Unfinished tasks are read only after the generators above have run.
+            JK_Optima_Cron_DT = Tabela_Select("*", "JK_Optima_Cron", "JK_Optima_Cron_Zakonczony = 0", "")
             If _Czy_Wersja_Demo = False Then
-                For Each dr As DataRow In WMS_AIP2OPT_DT.Rows
+                For Each dr As DataRow In JK_Optima_Cron_DT.Rows
                     ' Timer2 stays off while tasks run. It is turned back on by the refresh at the
                     ' end of the tick, and only when the queue had rows.
                     Timer2.Enabled = False
@@ -405,7 +404,7 @@ Partial Public Class Form1
             End If
 
             ' The grid is rebound only when the queue had rows. This also turns Timer2 back on.
-            If WMS_AIP2OPT_DT.Rows.Count > 0 Then
+            If JK_Optima_Cron_DT.Rows.Count > 0 Then
                 Button_Odswiez_Click(sender, e)
             End If
 
@@ -420,7 +419,7 @@ Partial Public Class Form1
     ''' <summary>
     ''' This is kept at form level so the count carries over from one tick to the next.
     ''' </summary>
-    Dim Licznik_Jajka As Integer = 0
+    Dim Licznik_Cykli As Integer = 0
 
     ''' <summary>
     ''' Returns GenerujDokumenty._Odp_OK for a whole number, or an error text that is also logged.

@@ -9,9 +9,9 @@ Imports JK_Optima_Cron.Module_OPT
 ''' then dates them and takes them out of draft.
 ''' </summary>
 Module Module_Generowanie_PWP_RWS_MM
-    Public Sub JK_Generowanie_RO(ByVal Licznik_Jajka As Integer)
+    Public Sub JK_Generowanie_RO(ByVal Licznik_Cykli As Integer)
         Form1.NotifyIcon1.ShowBalloonTip(1000, "SOLLAZO Optima Cron", vbCrLf & "Generowanie (RO=>r.wew; RO=>PWP, RO=>MM)...", ToolTipIcon.Info)
-        Licznik_Jajka = 0
+        Licznik_Cykli = 0
         Try
             Dim _Przedrostek_Magazynu As String = JK_Rejestry.Rejestr_Odczytaj("Przedrostek magazynu", False).ToString.Trim.ToUpper
             Dim _Przedrostek_Kontrahenta As String = JK_Rejestry.Rejestr_Odczytaj("Przedrostek kontrahenta", False).ToString.Trim.ToUpper
@@ -110,30 +110,30 @@ Module Module_Generowanie_PWP_RWS_MM
                                         LOG_Zapisz_do_LOGu("Przekształcono RO do PWP i zatwierdzono, PWP: " & mDokMagTP.NumerPelny & " z datą dok. " & Format(mDokMagTP.DataDok, "yyyy-MM-dd"), "", "Ścieżka do plików LOG")
                                     End If
 
-                                        ' The MM is generated whether or not the PWP held products.
-                                        Dim mSerwisR As CDNHlmn.SerwisHaMag = JK_OPT_Sesja.CreateObject("CDN.SerwisHaMag")
-                                        Dim mRSR As ADODB.Recordset = JK_OPT_Sesja.CreateObject("ADODB.Recordset")
-                                        mRSR.Open("select ID= " & mDok.ID, JK_OPT_Sesja.Connection, 3, 3, 1)
-                                        ' The type passed here has to match TrR_FaTyp = 312 in the
-                                        ' Relacje_MM query. Unlike the PWP call, the warehouse
-                                        ' argument is 0.
-                                        mSerwisR.AgregujDokumenty(mDok.TypDokumentu, mRSR, 0, 312)
-                                        JK_OPT_Sesja.Save()
-                                        LOG_Zapisz_do_LOGu("Zapisałem MM do bazy.", "", "Ścieżka do plików LOG")
+                                    ' The MM is generated whether or not the PWP held products.
+                                    Dim mSerwisR As CDNHlmn.SerwisHaMag = JK_OPT_Sesja.CreateObject("CDN.SerwisHaMag")
+                                    Dim mRSR As ADODB.Recordset = JK_OPT_Sesja.CreateObject("ADODB.Recordset")
+                                    mRSR.Open("select ID= " & mDok.ID, JK_OPT_Sesja.Connection, 3, 3, 1)
+                                    ' The type passed here has to match TrR_FaTyp = 312 in the
+                                    ' Relacje_MM query. Unlike the PWP call, the warehouse
+                                    ' argument is 0.
+                                    mSerwisR.AgregujDokumenty(mDok.TypDokumentu, mRSR, 0, 312)
+                                    JK_OPT_Sesja.Save()
+                                    LOG_Zapisz_do_LOGu("Zapisałem MM do bazy.", "", "Ścieżka do plików LOG")
 
-                                        ' Only the first related MM is dated and taken out of
-                                        ' draft. Any further ones keep their generated state.
-                                        Dim Relacje_MM As DataTable = Tabela_Select("TrR_FaId", "CDN.TraNagRelacje", "(TrR_TrNId = " & mDok.ID & ") AND (TrR_TrNTyp = 308) and (TrR_FaTyp = 312)", "", False, 0)
-                                        If Relacje_MM.Rows.Count > 0 Then
-                                            LOG_Zapisz_do_LOGu("Szukam MM o ID: " & Relacje_MM.Rows(0)("TrR_FaId") & " do ustawienia daty i wyjęcia z bufora...", "", "Ścieżka do plików LOG")
-                                            Dim mDokMM As CDNHlmn.DokumentHaMag = JK_OPT_Sesja.CreateObject("CDN.DokumentyHaMag").item("Trn_TrnID = " & Relacje_MM.Rows(0)("TrR_FaId"))
-                                            mDokMM.Bufor = 0
-                                            mDokMM.DataDok = mDok.DataDok
-                                            mDokMM.DataSprzedazy = mDok.DataDok
-                                            mDokMM.DataWys = mDok.DataDok
-                                            JK_OPT_Sesja.Save()
-                                            LOG_Zapisz_do_LOGu("Przekształcono RO do MM i zatwierdzono, MM: " & mDokMM.NumerPelny & " z datą dok. " & Format(mDokMM.DataDok, "yyyy-MM-dd"), "", "Ścieżka do plików LOG")
-                                        End If
+                                    ' Only the first related MM is dated and taken out of
+                                    ' draft. Any further ones keep their generated state.
+                                    Dim Relacje_MM As DataTable = Tabela_Select("TrR_FaId", "CDN.TraNagRelacje", "(TrR_TrNId = " & mDok.ID & ") AND (TrR_TrNTyp = 308) and (TrR_FaTyp = 312)", "", False, 0)
+                                    If Relacje_MM.Rows.Count > 0 Then
+                                        LOG_Zapisz_do_LOGu("Szukam MM o ID: " & Relacje_MM.Rows(0)("TrR_FaId") & " do ustawienia daty i wyjęcia z bufora...", "", "Ścieżka do plików LOG")
+                                        Dim mDokMM As CDNHlmn.DokumentHaMag = JK_OPT_Sesja.CreateObject("CDN.DokumentyHaMag").item("Trn_TrnID = " & Relacje_MM.Rows(0)("TrR_FaId"))
+                                        mDokMM.Bufor = 0
+                                        mDokMM.DataDok = mDok.DataDok
+                                        mDokMM.DataSprzedazy = mDok.DataDok
+                                        mDokMM.DataWys = mDok.DataDok
+                                        JK_OPT_Sesja.Save()
+                                        LOG_Zapisz_do_LOGu("Przekształcono RO do MM i zatwierdzono, MM: " & mDokMM.NumerPelny & " z datą dok. " & Format(mDokMM.DataDok, "yyyy-MM-dd"), "", "Ścieżka do plików LOG")
+                                    End If
                                 Else 'Nie ma towarów złożonych, tylko zwykła relokacja MM.
                                     LOG_Zapisz_do_LOGu("Brak towarów złożonych, pomijam generowanie PWP.", "", "Ścieżka do plików LOG")
 
