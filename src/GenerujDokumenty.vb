@@ -11,7 +11,7 @@ Module GenerujDokumenty
     ''' Shared by dekoduj_dane and its recursion to carry the result of the last nested call; it
     ''' holds either _Odp_OK or an error JSON.
     ''' </summary>
-    Public _Last_Error As String = "{""success"":true,""results"":{""error"":""""}}"
+    Public _Last_Error As String = _Odp_OK
 
 #Region "Funkcje pomocnicze"
     ''' <summary>
@@ -132,35 +132,35 @@ Module GenerujDokumenty
     ''' Recursive walker. _name is the prefix built from parent names, and _poziom is the nesting
     ''' depth stored in each row.
     ''' </summary>
-    Private Function dekoduj_dane2(obj4 As Object, ByVal _name As String, _poziom As Integer) As String
+    Private Function dekoduj_dane2(obj As Object, ByVal _name As String, _poziom As Integer) As String
         Dim pom_Wynik As String
 
         Try
             ' Rows are added in the order the keys appear. Callers depend on this, because a field
             ' is applied to the element started by the nearest earlier TrE_TwrID or TrE_TwrKod.
-            For i As Integer = 0 To obj4.count - 1
-                Select Case obj4(i).GetType().Name
+            For i As Integer = 0 To obj.count - 1
+                Select Case obj(i).GetType().Name
                     Case "JsonStringValue"
-                        pom_tbl_for_JSON.Add({_poziom, _name & obj4(i).name, obj4(i).value})
+                        pom_tbl_for_JSON.Add({_poziom, _name & obj(i).name, obj(i).value})
                     Case "JsonBooleanValue"
                         ' A Boolean with no value is stored as an empty string.
-                        pom_tbl_for_JSON.Add({_poziom, _name & obj4(i).name, IIf(IsNothing(obj4(i).value), "", obj4(i).value)})
+                        pom_tbl_for_JSON.Add({_poziom, _name & obj(i).name, IIf(IsNothing(obj(i).value), "", obj(i).value)})
                     Case "JsonNumericValue"
-                        pom_tbl_for_JSON.Add({_poziom, _name & obj4(i).name, obj4(i).value})
+                        pom_tbl_for_JSON.Add({_poziom, _name & obj(i).name, obj(i).value})
                     Case "JsonArrayCollection"
 
                         ' Empty arrays add no rows and no prefix.
-                        If obj4(i).count > 0 Then
+                        If obj(i).count > 0 Then
                             Dim pom_name_old As String = _name
                             ' Child keys get "parent_" in front, e.g. {"a":{"b":1}} gives the row
                             ' name "a_b". Only keys at the top of a single object keep their bare
                             ' names.
-                            _name = _name & obj4(i).name
+                            _name = _name & obj(i).name
 
                             If _name.Trim <> "" Then
                                 _name = _name + "_"
                             End If
-                            _Last_Error = dekoduj_dane2(obj4(i), _name, _poziom + 1)
+                            _Last_Error = dekoduj_dane2(obj(i), _name, _poziom + 1)
                             If _Last_Error <> _Odp_OK Then
                                 pom_Wynik = _Last_Error
                                 Return pom_Wynik
@@ -171,12 +171,12 @@ Module GenerujDokumenty
                         End If
                     Case "JsonObjectCollection"
                         Dim pom_name_old As String = _name
-                        _name = _name & obj4(i).name
+                        _name = _name & obj(i).name
 
                         If _name.Trim <> "" Then
                             _name = _name + "_"
                         End If
-                        _Last_Error = dekoduj_dane2(obj4(i), _name, _poziom + 1)
+                        _Last_Error = dekoduj_dane2(obj(i), _name, _poziom + 1)
                         If _Last_Error <> _Odp_OK Then
                             pom_Wynik = _Last_Error
                             Return pom_Wynik
@@ -185,7 +185,7 @@ Module GenerujDokumenty
                     ' Any other value type, JSON null included, rejects the whole input with an
                     ' error.
                     Case Else
-                        pom_Wynik = Return_Blad("Nie obsługiwany typ danych: " + obj4(i).GetType().Name)
+                        pom_Wynik = Return_Blad("Nie obsługiwany typ danych: " + obj(i).GetType().Name)
                         Return pom_Wynik
                 End Select
             Next
@@ -491,19 +491,19 @@ Module GenerujDokumenty
                         End Select
                     Next
 
-                    Dim _No_Del As New ArrayList(), _Suma As Integer
+                    Dim _No_Del As New ArrayList(), _Indeks As Integer
 
                     For Each Element As CDNHlmn.ElementHaMag In pom_elementy
-                        _Suma = pom_zw_Twr_ID.IndexOf(Element.TowarID.ToString)
-                        If (_Suma > -1) Then
+                        _Indeks = pom_zw_Twr_ID.IndexOf(Element.TowarID.ToString)
+                        If (_Indeks > -1) Then
                             ' Both quantities go into JK_MIN with their signs flipped, and the
                             ' result is flipped back before it is stored.
-                            Dim pom_Ilosc As Double = JK_Bibliotekax_4.Module_JK_Funkcje.JK_MIN(pom_zw_Ilosc(_Suma) * -1, Element.IloscJM * -1)
+                            Dim pom_Ilosc As Double = JK_Bibliotekax_4.Module_JK_Funkcje.JK_MIN(pom_zw_Ilosc(_Indeks) * -1, Element.IloscJM * -1)
 
                             Element.IloscJM = pom_Ilosc * -1
                             ' The amount given to this element is taken off the item's total, so
                             ' later elements of the same item get only what remains.
-                            pom_zw_Ilosc(_Suma) -= (pom_Ilosc * -1)
+                            pom_zw_Ilosc(_Indeks) -= (pom_Ilosc * -1)
 
                             ' Every element whose item is listed is kept, even when its quantity
                             ' changed.
@@ -582,15 +582,15 @@ Module GenerujDokumenty
                         End Select
                     Next
 
-                    Dim _No_Del As New ArrayList(), _Suma As Integer
+                    Dim _No_Del As New ArrayList(), _Indeks As Integer
 
                     For Each Element As CDNHlmn.ElementHaMag In pom_elementy
-                        _Suma = pom_zw_Twr_ID.IndexOf(Element.TowarID.ToString)
-                        If (_Suma > -1) Then
-                            Dim pom_Ilosc As Double = JK_Bibliotekax_4.Module_JK_Funkcje.JK_MIN(pom_zw_Ilosc(_Suma), Element.IloscJM)
+                        _Indeks = pom_zw_Twr_ID.IndexOf(Element.TowarID.ToString)
+                        If (_Indeks > -1) Then
+                            Dim pom_Ilosc As Double = JK_Bibliotekax_4.Module_JK_Funkcje.JK_MIN(pom_zw_Ilosc(_Indeks), Element.IloscJM)
 
                             Element.IloscJM = pom_Ilosc
-                            pom_zw_Ilosc(_Suma) -= pom_Ilosc
+                            pom_zw_Ilosc(_Indeks) -= pom_Ilosc
 
                             _No_Del.Add(Element.ID.ToString)
                         End If
