@@ -235,15 +235,15 @@ Module Module_AssecoBS
                         Try
                             Form1.TSL_Status.Text = "ustawiam atrybut TWR: " & rowrs("Twr_Kod") & " (id:" & rowrs("Twr_TwrID") & ")"
 
-                            Dim TwrGrupy_obj As CDNTwrb1.TowarClass
-                            TwrGrupy_obj = JK_OPT_Sesja.CreateObject("CDN.Towary").Item(" Twr_TwrID = " & rowrs("Twr_TwrID") & " ")
+                            Dim Towar_obj As CDNTwrb1.TowarClass
+                            Towar_obj = JK_OPT_Sesja.CreateObject("CDN.Towary").Item(" Twr_TwrID = " & rowrs("Twr_TwrID") & " ")
 
-                            Dim TwrGrupy_Atr_obj As CDNTwrb1.TwrAtrybutClass
-                            TwrGrupy_Atr_obj = TwrGrupy_obj.Atrybuty.AddNew()
+                            Dim Towar_Atr_obj As CDNTwrb1.TwrAtrybutClass
+                            Towar_Atr_obj = Towar_obj.Atrybuty.AddNew()
 
-                            TwrGrupy_Atr_obj.Kod = atrybut_obj.Kod
-                            TwrGrupy_Atr_obj.DeAID = atrybut_obj.ID
-                            TwrGrupy_Atr_obj.Wartosc = Format(Now(), "yyyy-MM-dd HH:mm:ss")
+                            Towar_Atr_obj.Kod = atrybut_obj.Kod
+                            Towar_Atr_obj.DeAID = atrybut_obj.ID
+                            Towar_Atr_obj.Wartosc = Format(Now(), "yyyy-MM-dd HH:mm:ss")
                             JK_OPT_Sesja.Save()
 
                             If Not (Form1.TS_ProgressBar.Value < Form1.TS_ProgressBar.Maximum) Then
@@ -367,7 +367,6 @@ Module Module_AssecoBS
                             Form1.TSL_Status.Text = "ustawiam atrybut MM: " & rowrs("TrN_NumerPelny") & " (id:" & rowrs("TrN_TrnID") & ")"
 
                             Dim obj_MM As CDNHlmn.DokumentHaMag = JK_OPT_Sesja.CreateObject("CDN.DokumentyHaMag").Item(" Trn_TrnID = " & rowrs("Trn_TrnID") & " ")
-                            Dim NumerPelny As Object = obj_MM.NumerPelny
                             ' The new attribute is added to the document's collection and stored
                             ' by the Save call below.
                             Dim obj_MM_Atr As Object = obj_MM.Atrybuty.AddNew()
