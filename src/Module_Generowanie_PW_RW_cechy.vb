@@ -35,13 +35,13 @@ Module Module_Generowanie_PW_RW_cechy
 
                 ' Each file has its own job row and its own Try, so an error in one file is
                 ' recorded for it and the loop moves on to the next.
-                For Each Plik_Z_Kolektor As Object In Pliki_FileInfo.Select(Function(f) f.Name)
+                For Each Plik_Z_Kolektor As String In Pliki_FileInfo.Select(Function(f) f.Name)
 
                     Form1.NotifyIcon1.ShowBalloonTip(1000, "SOLLAZO Optima Cron", vbCrLf & "Generowanie (PW => RW (z cechami))...", ToolTipIcon.Info)
                     ' Inserts the job row before any work, with quotes in the path doubled for the
                     ' SQL literal; the returned ID is used by both the success and the error
                     ' update.
-                    Dim ID_JK_Optima_Cron As Integer = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Insert("JK_Optima_Cron", "JK_Optima_Cron_Dzialanie, JK_Optima_Cron_JSON", "'Generowanie_PW_RW_cechy','" & "Plik: " & (Sciezka_pliku & Plik_Z_Kolektor.ToString).Replace("'", "''") & "'", "JK_Optima_Cron_ID", "JK_Optima_Cron_ID", False, 0)
+                    Dim ID_JK_Optima_Cron As Integer = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Insert("JK_Optima_Cron", "JK_Optima_Cron_Dzialanie, JK_Optima_Cron_JSON", "'Generowanie_PW_RW_cechy','" & "Plik: " & (Sciezka_pliku & Plik_Z_Kolektor).Replace("'", "''") & "'", "JK_Optima_Cron_ID", "JK_Optima_Cron_ID", False, 0)
                     'Okienka
                     Form1.Button_Odswiez.PerformClick()
                     ' The loop runs on the UI thread, so DoEvents lets the form repaint and show
@@ -59,42 +59,42 @@ Module Module_Generowanie_PW_RW_cechy
                         Dim JK_OPT_Definicja_PW As Object = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_Nieaktywna = 0 and DDf_Symbol='" & JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Symbol dokumentu PW (z cechami)", False).ToString.Trim & "'")
 
                         ' StreamReader with only a path reads UTF-8 and detects a byte order mark.
-                        Dim Plik_JSON As New System.IO.StreamReader(Sciezka_pliku & Plik_Z_Kolektor.ToString)
-                        JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Przetwarzam: " & Plik_Z_Kolektor.ToString, "", "Ścieżka do plików LOG")
-                        Dim JK_Zawartosc_pliku_JSON() As String = Plik_JSON.ReadToEnd.Split(vbCrLf)
+                        Dim Plik As New System.IO.StreamReader(Sciezka_pliku & Plik_Z_Kolektor)
+                        JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Przetwarzam: " & Plik_Z_Kolektor, "", "Ścieżka do plików LOG")
+                        Dim JK_Zawartosc_pliku() As String = Plik.ReadToEnd.Split(vbCrLf)
                         ' The reader is closed here, before processing, so the file is not held
                         ' open when it is moved at the end.
-                        Plik_JSON.Close()
+                        Plik.Close()
 
-                        If JK_Zawartosc_pliku_JSON.Length > 0 Then
-
-                            Dim JK_OPT_Nowy_dokument_RW As CDNHlmn.DokumentHaMag = JK_OPT_Sesja.CreateObject("CDN.DokumentyHaMag").AddNew
-                            JK_OPT_Nowy_dokument_RW.Rodzaj = 303000
-                            JK_OPT_Nowy_dokument_RW.TypDokumentu = 303
-                            ' Both documents start in the buffer; their final buffer state is
-                            ' applied only after the first save.
-                            JK_OPT_Nowy_dokument_RW.Bufor = 1
-                            JK_OPT_Nowy_dokument_RW.DataDok = Format(Now, "yyyy-MM-dd")
-                            JK_OPT_Nowy_dokument_RW.DataSprzedazy = Format(Now, "yyyy-MM-dd")
-                            JK_OPT_Nowy_dokument_RW.DataWys = Format(Now, "yyyy-MM-dd")
-                            JK_OPT_Nowy_dokument_RW.Podmiot = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").item("Knt_Kod = '" & Kod_kontrahenta_dla_PW & "'")
-                            CType(JK_OPT_Nowy_dokument_RW.Numerator, OP_KASBOLib.Numerator).DefinicjaDokumentu = JK_OPT_Definicja_PW
-                            Dim Magazyn_JK_OPT As CDNHlmn.Magazyn = JK_OPT_Sesja.CreateObject("CDN.Magazyny").item("Mag_Symbol = '" & Kod_magazynu_PW & "'")
-                            JK_OPT_Nowy_dokument_RW.MagazynZrodlowyID = Magazyn_JK_OPT.ID
+                        If JK_Zawartosc_pliku.Length > 0 Then
 
                             Dim JK_OPT_Nowy_dokument_PW As CDNHlmn.DokumentHaMag = JK_OPT_Sesja.CreateObject("CDN.DokumentyHaMag").AddNew
-                            JK_OPT_Nowy_dokument_PW.Rodzaj = 304000
-                            JK_OPT_Nowy_dokument_PW.TypDokumentu = 304
+                            JK_OPT_Nowy_dokument_PW.Rodzaj = 303000
+                            JK_OPT_Nowy_dokument_PW.TypDokumentu = 303
+                            ' Both documents start in the buffer; their final buffer state is
+                            ' applied only after the first save.
                             JK_OPT_Nowy_dokument_PW.Bufor = 1
                             JK_OPT_Nowy_dokument_PW.DataDok = Format(Now, "yyyy-MM-dd")
                             JK_OPT_Nowy_dokument_PW.DataSprzedazy = Format(Now, "yyyy-MM-dd")
                             JK_OPT_Nowy_dokument_PW.DataWys = Format(Now, "yyyy-MM-dd")
-                            JK_OPT_Nowy_dokument_PW.Podmiot = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").item("Knt_Kod = '" & Kod_kontrahenta_dla_RW & "'")
-                            CType(JK_OPT_Nowy_dokument_PW.Numerator, OP_KASBOLib.Numerator).DefinicjaDokumentu = JK_OPT_Definicja_RW
-                            Dim Magazyn_do_OPT As CDNHlmn.Magazyn = JK_OPT_Sesja.CreateObject("CDN.Magazyny").item("Mag_Symbol = '" & Kod_magazynu_RW & "'")
-                            JK_OPT_Nowy_dokument_PW.MagazynZrodlowyID = Magazyn_do_OPT.ID
+                            JK_OPT_Nowy_dokument_PW.Podmiot = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").item("Knt_Kod = '" & Kod_kontrahenta_dla_PW & "'")
+                            CType(JK_OPT_Nowy_dokument_PW.Numerator, OP_KASBOLib.Numerator).DefinicjaDokumentu = JK_OPT_Definicja_PW
+                            Dim Magazyn_JK_OPT As CDNHlmn.Magazyn = JK_OPT_Sesja.CreateObject("CDN.Magazyny").item("Mag_Symbol = '" & Kod_magazynu_PW & "'")
+                            JK_OPT_Nowy_dokument_PW.MagazynZrodlowyID = Magazyn_JK_OPT.ID
 
-                            For Each Dzialanie In JK_Zawartosc_pliku_JSON
+                            Dim JK_OPT_Nowy_dokument_RW As CDNHlmn.DokumentHaMag = JK_OPT_Sesja.CreateObject("CDN.DokumentyHaMag").AddNew
+                            JK_OPT_Nowy_dokument_RW.Rodzaj = 304000
+                            JK_OPT_Nowy_dokument_RW.TypDokumentu = 304
+                            JK_OPT_Nowy_dokument_RW.Bufor = 1
+                            JK_OPT_Nowy_dokument_RW.DataDok = Format(Now, "yyyy-MM-dd")
+                            JK_OPT_Nowy_dokument_RW.DataSprzedazy = Format(Now, "yyyy-MM-dd")
+                            JK_OPT_Nowy_dokument_RW.DataWys = Format(Now, "yyyy-MM-dd")
+                            JK_OPT_Nowy_dokument_RW.Podmiot = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").item("Knt_Kod = '" & Kod_kontrahenta_dla_RW & "'")
+                            CType(JK_OPT_Nowy_dokument_RW.Numerator, OP_KASBOLib.Numerator).DefinicjaDokumentu = JK_OPT_Definicja_RW
+                            Dim Magazyn_do_OPT As CDNHlmn.Magazyn = JK_OPT_Sesja.CreateObject("CDN.Magazyny").item("Mag_Symbol = '" & Kod_magazynu_RW & "'")
+                            JK_OPT_Nowy_dokument_RW.MagazynZrodlowyID = Magazyn_do_OPT.ID
+
+                            For Each Dzialanie In JK_Zawartosc_pliku
                                 ' The first blank line ends the file; any lines after it are not
                                 ' processed.
                                 If Dzialanie.Trim = "" Then Exit For
@@ -106,10 +106,10 @@ Module Module_Generowanie_PW_RW_cechy
                                 Dim JK_Zawartosc_dzialania() As String = Dzialanie.Split("^")
                                 ' Reset for every line, so a line never takes the price of the
                                 ' previous one.
-                                Dim JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW As Double = CDbl(0)
+                                Dim JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW As Double = 0
 
-                                'Generuj element PW 
-                                Dim JK_OPT_Elem_PW As CDNHlmn.ElementHaMag = JK_OPT_Nowy_dokument_PW.Elementy.AddNew
+                                'Generuj element RW 
+                                Dim JK_OPT_Elem_RW As CDNHlmn.ElementHaMag = JK_OPT_Nowy_dokument_RW.Elementy.AddNew
                                 'Szukanie towaru  
 
                                 Dim Indeks1 As Integer = -1
@@ -162,7 +162,7 @@ Module Module_Generowanie_PW_RW_cechy
                                 End If
 
                                 ' When no lot matched, the item is looked up with ID -1.
-                                JK_OPT_Elem_PW.Towar = JK_OPT_Sesja.CreateObject("CDN.Towary").Item("Twr_TwrID = " & Indeks1 & " ")
+                                JK_OPT_Elem_RW.Towar = JK_OPT_Sesja.CreateObject("CDN.Towary").Item("Twr_TwrID = " & Indeks1 & " ")
                                 'Przywrócenie dostawy
 
                                 Dim atrybuty_temp() As String = Cechy_Dla_RW.Split("#")
@@ -178,13 +178,13 @@ Module Module_Generowanie_PW_RW_cechy
 
                                 Array.Copy(JK_Zawartosc_dzialania, 2, atrybuty_temp_do_porownania, 0, atrybuty_temp.Count())
 
-                                JK_OPT_Elem_PW.UstawDostawy()
-                                Dim JK_OPT_Ilosc_Dostawy_Kolekcja1 As CDNBase.ClientCollectionClass = JK_OPT_Elem_PW.Dostawy
+                                JK_OPT_Elem_RW.UstawDostawy()
+                                Dim JK_OPT_Ilosc_Dostawy_Kolekcja1 As CDNBase.ClientCollectionClass = JK_OPT_Elem_RW.Dostawy
                                 Dim JK_ID_Dostawy1 As Integer = JK_OPT_Cechy.JK_OPT_Cechy_Oddaj_ID_Dostawy(JK_OPT_Ilosc_Dostawy_Kolekcja1, atrybuty_temp, atrybuty_temp_do_porownania, JK_Zawartosc_dzialania(1))
                                 ' Picks the lot whose ID was returned and gives it the scanned
                                 ' quantity from field 1; CDbl parses with the current culture.
-                                Dim JK_OPT_Dostawa_konkretna_PW As CDNHlmn.DostawaElem = JK_OPT_Ilosc_Dostawy_Kolekcja1.item(" TsD_TrSIdDost = " & JK_ID_Dostawy1)
-                                JK_OPT_Dostawa_konkretna_PW.Ilosc = CDbl(JK_Zawartosc_dzialania(1))
+                                Dim JK_OPT_Dostawa_konkretna_RW As CDNHlmn.DostawaElem = JK_OPT_Ilosc_Dostawy_Kolekcja1.item(" TsD_TrSIdDost = " & JK_ID_Dostawy1)
+                                JK_OPT_Dostawa_konkretna_RW.Ilosc = CDbl(JK_Zawartosc_dzialania(1))
 
                                 ' Lots left at quantity 0 are soft-deleted, so only lots with a
                                 ' quantity stay on the element.
@@ -195,25 +195,25 @@ Module Module_Generowanie_PW_RW_cechy
                                 Next
 
                                 'Pobranie ceny wyciągniętej p przez kolektor z dokumentu RW. Potem ta cena zostanie przypisana do Ceny (WartoscNetto)
-                                JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW = CType(JK_OPT_Elem_PW.WartoscNetto, Double) / CDbl(JK_Zawartosc_dzialania(1))
+                                JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW = CType(JK_OPT_Elem_RW.WartoscNetto, Double) / CDbl(JK_Zawartosc_dzialania(1))
 
-                                'Generuj element RW
+                                'Generuj element PW
 
-                                Dim JK_OPT_Elem_RW As CDNHlmn.ElementHaMag = JK_OPT_Nowy_dokument_RW.Elementy.AddNew
+                                Dim JK_OPT_Elem_PW As CDNHlmn.ElementHaMag = JK_OPT_Nowy_dokument_PW.Elementy.AddNew
 
                                 ' The item on this side is found by EAN from field 0, trimmed and
                                 ' with quotes doubled, not by the lot match used above.
-                                JK_OPT_Elem_RW.Towar = JK_OPT_Sesja.CreateObject("CDN.Towary").Item("Twr_EAN = '" & JK_Zawartosc_dzialania(0).Trim.Replace("'", "''") & "'")
+                                JK_OPT_Elem_PW.Towar = JK_OPT_Sesja.CreateObject("CDN.Towary").Item("Twr_EAN = '" & JK_Zawartosc_dzialania(0).Trim.Replace("'", "''") & "'")
                                 ' This element and its new lot take the scanned quantity from field 1.
-                                JK_OPT_Elem_RW.Ilosc = CDbl(JK_Zawartosc_dzialania(1))
+                                JK_OPT_Elem_PW.Ilosc = CDbl(JK_Zawartosc_dzialania(1))
                                 ' Both prices take the unit price: the net value read from the other
                                 ' element after its lot was set, over the scanned quantity.
-                                JK_OPT_Elem_RW.Cena0 = CType(JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW, Decimal)
-                                JK_OPT_Elem_RW.CenaT = CType(JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW, Decimal)
+                                JK_OPT_Elem_PW.Cena0 = CType(JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW, Decimal)
+                                JK_OPT_Elem_PW.CenaT = CType(JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW, Decimal)
 
                                 ' One new lot on this element carries the attribute values from
                                 ' the file.
-                                Dim JK_OPT_Dostawa_konkretna_RW As CDNHlmn.DostawaElem = JK_OPT_Elem_RW.Dostawy.AddNew
+                                Dim JK_OPT_Dostawa_konkretna_PW As CDNHlmn.DostawaElem = JK_OPT_Elem_PW.Dostawy.AddNew
                                 ' Starts at -1 so the first code maps to slot 1 and field 2.
                                 Dim Nr_atrybutu As Integer = -1
 
@@ -228,55 +228,55 @@ Module Module_Generowanie_PW_RW_cechy
 
                                     Select Case Nr_atrybutu
                                         Case 0
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha1_DeAId = JK_OPT_Atrybut.ID
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha1_Format = JK_OPT_Atrybut.Format
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha1_Kod = JK_OPT_Atrybut.Kod
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha1_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha1_DeAId = JK_OPT_Atrybut.ID
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha1_Format = JK_OPT_Atrybut.Format
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha1_Kod = JK_OPT_Atrybut.Kod
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha1_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
                                         Case 1
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha2_DeAId = JK_OPT_Atrybut.ID
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha2_Format = JK_OPT_Atrybut.Format
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha2_Kod = JK_OPT_Atrybut.Kod
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha2_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha2_DeAId = JK_OPT_Atrybut.ID
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha2_Format = JK_OPT_Atrybut.Format
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha2_Kod = JK_OPT_Atrybut.Kod
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha2_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
                                         Case 2
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha3_DeAId = JK_OPT_Atrybut.ID
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha3_Format = JK_OPT_Atrybut.Format
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha3_Kod = JK_OPT_Atrybut.Kod
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha3_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha3_DeAId = JK_OPT_Atrybut.ID
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha3_Format = JK_OPT_Atrybut.Format
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha3_Kod = JK_OPT_Atrybut.Kod
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha3_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
                                         Case 3
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha4_DeAId = JK_OPT_Atrybut.ID
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha4_Format = JK_OPT_Atrybut.Format
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha4_Kod = JK_OPT_Atrybut.Kod
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha4_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha4_DeAId = JK_OPT_Atrybut.ID
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha4_Format = JK_OPT_Atrybut.Format
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha4_Kod = JK_OPT_Atrybut.Kod
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha4_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
                                         Case 4
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha5_DeAId = JK_OPT_Atrybut.ID
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha5_Format = JK_OPT_Atrybut.Format
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha5_Kod = JK_OPT_Atrybut.Kod
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha5_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha5_DeAId = JK_OPT_Atrybut.ID
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha5_Format = JK_OPT_Atrybut.Format
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha5_Kod = JK_OPT_Atrybut.Kod
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha5_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
                                         Case 5
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha6_DeAId = JK_OPT_Atrybut.ID
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha6_Format = JK_OPT_Atrybut.Format
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha6_Kod = JK_OPT_Atrybut.Kod
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha6_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha6_DeAId = JK_OPT_Atrybut.ID
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha6_Format = JK_OPT_Atrybut.Format
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha6_Kod = JK_OPT_Atrybut.Kod
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha6_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
                                         Case 6
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha7_DeAId = JK_OPT_Atrybut.ID
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha7_Format = JK_OPT_Atrybut.Format
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha7_Kod = JK_OPT_Atrybut.Kod
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha7_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha7_DeAId = JK_OPT_Atrybut.ID
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha7_Format = JK_OPT_Atrybut.Format
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha7_Kod = JK_OPT_Atrybut.Kod
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha7_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
                                         Case 7
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha8_DeAId = JK_OPT_Atrybut.ID
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha8_Format = JK_OPT_Atrybut.Format
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha8_Kod = JK_OPT_Atrybut.Kod
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha8_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha8_DeAId = JK_OPT_Atrybut.ID
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha8_Format = JK_OPT_Atrybut.Format
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha8_Kod = JK_OPT_Atrybut.Kod
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha8_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
                                         Case 8
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha9_DeAId = JK_OPT_Atrybut.ID
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha9_Format = JK_OPT_Atrybut.Format
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha9_Kod = JK_OPT_Atrybut.Kod
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha9_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha9_DeAId = JK_OPT_Atrybut.ID
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha9_Format = JK_OPT_Atrybut.Format
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha9_Kod = JK_OPT_Atrybut.Kod
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha9_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
                                         Case 9
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha10_DeAId = JK_OPT_Atrybut.ID
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha10_Format = JK_OPT_Atrybut.Format
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha10_Kod = JK_OPT_Atrybut.Kod
-                                            JK_OPT_Dostawa_konkretna_RW.Cecha10_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha10_DeAId = JK_OPT_Atrybut.ID
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha10_Format = JK_OPT_Atrybut.Format
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha10_Kod = JK_OPT_Atrybut.Kod
+                                            JK_OPT_Dostawa_konkretna_PW.Cecha10_Wartosc = JK_Zawartosc_dzialania(2 + Nr_atrybutu).ToString
                                     End Select
 
                                 Next
@@ -286,24 +286,24 @@ Module Module_Generowanie_PW_RW_cechy
                             ' NumerPelny, and before the configured buffer state; a second save
                             ' stores these.
                             JK_OPT_Sesja.Save()
-                            JK_OPT_Nowy_dokument_RW.Uwagi = "Do: " & JK_OPT_Nowy_dokument_PW.NumerPelny
                             JK_OPT_Nowy_dokument_PW.Uwagi = "Do: " & JK_OPT_Nowy_dokument_RW.NumerPelny
-                            JK_OPT_Nowy_dokument_RW.Bufor = Bufor
+                            JK_OPT_Nowy_dokument_RW.Uwagi = "Do: " & JK_OPT_Nowy_dokument_PW.NumerPelny
                             JK_OPT_Nowy_dokument_PW.Bufor = Bufor
+                            JK_OPT_Nowy_dokument_RW.Bufor = Bufor
                             JK_OPT_Sesja.Save()
-                            JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Zapisanoo PW: " & JK_OPT_Nowy_dokument_RW.NumerPelny & " z datą dok. " & Format(JK_OPT_Nowy_dokument_RW.DataDok, "yyyy-MM-dd"), "", "Ścieżka do plików LOG")
-                            JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Zapisanoo RW: " & JK_OPT_Nowy_dokument_PW.NumerPelny & " z datą dok. " & Format(JK_OPT_Nowy_dokument_PW.DataDok, "yyyy-MM-dd"), "", "Ścieżka do plików LOG")
-                            JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Przenoszenie pliku: " & Sciezka_pliku & Plik_Z_Kolektor.ToString, "", "Ścieżka do plików LOG")
+                            JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Zapisanoo PW: " & JK_OPT_Nowy_dokument_PW.NumerPelny & " z datą dok. " & Format(JK_OPT_Nowy_dokument_PW.DataDok, "yyyy-MM-dd"), "", "Ścieżka do plików LOG")
+                            JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Zapisanoo RW: " & JK_OPT_Nowy_dokument_RW.NumerPelny & " z datą dok. " & Format(JK_OPT_Nowy_dokument_RW.DataDok, "yyyy-MM-dd"), "", "Ścieżka do plików LOG")
+                            JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Przenoszenie pliku: " & Sciezka_pliku & Plik_Z_Kolektor, "", "Ścieżka do plików LOG")
                             ' File.Move throws if the target exists, so an earlier archived file
                             ' with the same name is deleted first.
-                            If (System.IO.File.Exists(Sciezka_zapisanego_pliku & Plik_Z_Kolektor.ToString)) Then System.IO.File.Delete(Sciezka_zapisanego_pliku & Plik_Z_Kolektor.ToString)
+                            If (System.IO.File.Exists(Sciezka_zapisanego_pliku & Plik_Z_Kolektor)) Then System.IO.File.Delete(Sciezka_zapisanego_pliku & Plik_Z_Kolektor)
                             ' The move happens only after both saves. Any earlier exception leaves
                             ' the file in the input folder, so a later run picks it up again.
-                            System.IO.File.Move(Sciezka_pliku & Plik_Z_Kolektor.ToString, Sciezka_zapisanego_pliku & Plik_Z_Kolektor.ToString)
-                            JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Przeniesiono plik: " & Sciezka_pliku & Plik_Z_Kolektor.ToString, "", "Ścieżka do plików LOG")
+                            System.IO.File.Move(Sciezka_pliku & Plik_Z_Kolektor, Sciezka_zapisanego_pliku & Plik_Z_Kolektor)
+                            JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("Przeniesiono plik: " & Sciezka_pliku & Plik_Z_Kolektor, "", "Ścieżka do plików LOG")
                             ' Marks the job as finished and correct, with the end time and both
                             ' document numbers.
-                            JK_Bibliotekax_4.Module_JK_Tabele.Tabela_WykonajPolecenie("Update JK_Optima_Cron set JK_Optima_Cron_Poprawnie = 1, JK_Optima_Cron_Zakonczony = 1 , JK_Optima_Cron_Koniec = '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "', JK_Optima_Cron_Rezultat = N'Plik przetworzony, powstały dokumenty: " & JK_OPT_Nowy_dokument_PW.NumerPelny & " oraz " & JK_OPT_Nowy_dokument_RW.NumerPelny & "' where JK_Optima_Cron_ID = " & ID_JK_Optima_Cron, False, 0)
+                            JK_Bibliotekax_4.Module_JK_Tabele.Tabela_WykonajPolecenie("Update JK_Optima_Cron set JK_Optima_Cron_Poprawnie = 1, JK_Optima_Cron_Zakonczony = 1 , JK_Optima_Cron_Koniec = '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "', JK_Optima_Cron_Rezultat = N'Plik przetworzony, powstały dokumenty: " & JK_OPT_Nowy_dokument_RW.NumerPelny & " oraz " & JK_OPT_Nowy_dokument_PW.NumerPelny & "' where JK_Optima_Cron_ID = " & ID_JK_Optima_Cron, False, 0)
 
                         End If
                     Catch ex As Exception
