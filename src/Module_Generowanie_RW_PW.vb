@@ -37,17 +37,17 @@ Module Module_Generowanie_RW_PW
 
                     'Detektor plików z kolektorów - produkcja
 
-                    Dim _Alohomora As New DirectoryInfo(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\"))
+                    Dim _Folder As New DirectoryInfo(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\"))
 
-                    Dim _Lista_plików As FileInfo() = _Alohomora.GetFiles("*.txt", SearchOption.TopDirectoryOnly)
+                    Dim _Lista_plików As FileInfo() = _Folder.GetFiles("*.txt", SearchOption.TopDirectoryOnly)
 
                     LOG_Zapisz_do_LOGu("Pobrano listę plików: " + _Lista_plików.Length.ToString)
 
-                    For Each _AlohomoraFiles In _Lista_plików.Select(Function(f) f.Name)
+                    For Each _Plik_Z_Kolektora In _Lista_plików.Select(Function(f) f.Name)
 
                         Try
-                            Dim _FilePlik As New StreamReader(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
-                            LOG_Zapisz_do_LOGu("Przetwarzam: " + _AlohomoraFiles.ToString)
+                            Dim _FilePlik As New StreamReader(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora)
+                            LOG_Zapisz_do_LOGu("Przetwarzam: " + _Plik_Z_Kolektora)
                             ' Only the first character of vbCrLf is used as the separator, so
                             ' every line after the first keeps a leading line feed in field 0,
                             ' which is never read.
@@ -145,7 +145,7 @@ Module Module_Generowanie_RW_PW
 
                                     'Sumujemy cenę składowych do ceny detalicznej Priorytet 1. Składniki receptury ogólnie, nie w magazynach.
 
-                                    Dim _SuumaCeny As Double = 0
+                                    Dim _SumaCeny As Double = 0
                                     Dim _SkladRecepturySQL_PrzeliczCene As DataTable = Tabela_Select("*", "CDN.ProdSkladniki INNER JOIN " +
                                                                                          "CDN.Towary ON CDN.ProdSkladniki.PdS_TwrId = CDN.Towary.Twr_TwrId", "  PdS_PdRId = " & _SkladRecepturySQL.Rows(0).Item("PdR_PdRId"))
                                     For Each _SkladRecepturySQL_PrzeliczCene_Pozycja As DataRow In _SkladRecepturySQL_PrzeliczCene.Rows
@@ -157,16 +157,16 @@ Module Module_Generowanie_RW_PW
                                             ' The sum is the cost of one unit, the PW element's
                                             ' price. For example, 2 per batch of 10 at 5.00 gives
                                             ' 2 * 5.00 / 10 = 1.00.
-                                            _SuumaCeny += _SkladRecepturySQL_PrzeliczCene_Pozycja("PdS_Ilosc") * _SkladRecepturySQL_PrzeliczCene_Pozycja("Twr_KosztUslugi") / (_SkladRecepturySQL.Rows(0).Item("PdR_Ilosc"))
+                                            _SumaCeny += _SkladRecepturySQL_PrzeliczCene_Pozycja("PdS_Ilosc") * _SkladRecepturySQL_PrzeliczCene_Pozycja("Twr_KosztUslugi") / (_SkladRecepturySQL.Rows(0).Item("PdR_Ilosc"))
                                         Else
                                             Dim _ProdTwrCeny As DataTable = Tabela_Select("TwC_Wartosc", "CDN.TwrCeny", "(TwC_TwCNumer = 1) AND (TwC_TwrID = " & _SkladRecepturySQL_PrzeliczCene_Pozycja("twr_twrid") & ")")
                                             ' If the component has no price number 1 row, Rows(0)
                                             ' throws. The documents already saved for the file's
                                             ' lines stay, and the file is moved all the same.
-                                            _SuumaCeny += _SkladRecepturySQL_PrzeliczCene_Pozycja("PdS_Ilosc") * _ProdTwrCeny.Rows(0).Item("TwC_Wartosc") / (_SkladRecepturySQL.Rows(0).Item("PdR_Ilosc"))
+                                            _SumaCeny += _SkladRecepturySQL_PrzeliczCene_Pozycja("PdS_Ilosc") * _ProdTwrCeny.Rows(0).Item("TwC_Wartosc") / (_SkladRecepturySQL.Rows(0).Item("PdR_Ilosc"))
                                         End If
                                     Next
-                                    _Element.Cena0 = _SuumaCeny
+                                    _Element.Cena0 = _SumaCeny
                                     JK_OPT_Sesja.Save(True)
 
                                     _PW.Uwagi = "Do: " + _RWList
@@ -199,12 +199,12 @@ Module Module_Generowanie_RW_PW
                         ' archived too: the next run must not make its lines again. File.Move throws if
                         ' the target exists, so an earlier archived file with the same name is deleted
                         ' first.
-                        If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString) Then
-                            LOG_Zapisz_do_LOGu("Przenoszenie pliku: " + JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
-                            If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString) Then File.Delete(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
-                            File.Move(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString, JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
+                        If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora) Then
+                            LOG_Zapisz_do_LOGu("Przenoszenie pliku: " + JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora)
+                            If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora) Then File.Delete(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora)
+                            File.Move(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora, JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora)
 
-                            LOG_Zapisz_do_LOGu("Przeniesiono plik: " + JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _AlohomoraFiles.ToString)
+                            LOG_Zapisz_do_LOGu("Przeniesiono plik: " + JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora)
                         End If
 
                     Next
