@@ -241,8 +241,7 @@ Module Module_OPT
             Dim _Sesja = JK_OPT_Login.CreateSession
             JK_OPT_Nieokreslony = _Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")
         End If
-        Dim Net_Kontrahent As Object = Type.GetType("CDNHeal.Kontrahent")
-        Net_Kontrahent = JK_OPT_Nieokreslony
+        Dim Net_Kontrahent As Object = JK_OPT_Nieokreslony
         ' Each call overwrites NIP, name and address on the shared object, and nothing is saved
         ' here.
         With Net_Kontrahent
@@ -273,7 +272,7 @@ Module Module_OPT
     'region - Subroutine : Dodaj kontrahenta
     '------------------------------------------------------------
     Public Function JK_OPT_Dodaj_KNT(_czy_Nieokreslony As Boolean, _czy_Dodatkowe As Boolean, _Dodatkowe As String, _NIP As String, _Nazwa As String, _KodPocztowy As String, _Miasto As String, _Ulica As String)
-        Dim Net_Kontrahent As Object = Type.GetType("CDNHeal.Kontrahent")
+        Dim Net_Kontrahent As Object
         If _czy_Nieokreslony Then
             Form_Status_Dodaj_Opis("#PUżyję kontrahenta: !NIEOKREŚLONY!")
             Net_Kontrahent = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, _NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
