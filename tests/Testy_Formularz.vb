@@ -1,12 +1,12 @@
 Imports Xunit
 Imports JK_Optima_Cron
 
-''' <summary>J1–J7 and the dispatch of J8, through Form1's own handlers.</summary>
+''' <summary>Start, views, removal, cell text, Automat, tray, settings and the end after the queue, and the dispatch of queued tasks, through Form1's own handlers.</summary>
 <Collection("JK")>
 Public Class Testy_Formularz
 
     <Fact>
-    Public Sub J1_Start_rejestruje_ustawienia_tworzy_tabele_i_okno()
+    Public Sub Start_rejestruje_ustawienia_tworzy_tabele_i_okno()
         Dim _Forma As Form1 = Przygotuj()
         Assert.Equal("Tak", Odczytaj("Czy po błędzie próbować ponownie <Tak/Nie>"))
         Assert.Equal(CInt(Odczytaj("Co ile sekund sprawdzać zadania")) * 1000, _Forma.Timer1.Interval)
@@ -25,7 +25,7 @@ Public Class Testy_Formularz
     End Sub
 
     <Fact>
-    Public Sub J2_Widoki_niezakonczone_ostatnie_100_i_wszystkie()
+    Public Sub Widoki_niezakonczone_ostatnie_100_i_wszystkie()
         Dim _Forma As Form1 = Przygotuj()
         Dim _Otwarte As Integer = Dodaj_Zadanie("Wydruk", "{}")
         For i As Integer = 1 To 101
@@ -60,7 +60,7 @@ Public Class Testy_Formularz
     End Sub
 
     <Fact>
-    Public Sub J3_Usun_konczy_tylko_niezakonczone_zadanie()
+    Public Sub Usun_konczy_tylko_niezakonczone_zadanie()
         Dim _Forma As Form1 = Przygotuj()
         Dim _Otwarte As Integer = Dodaj_Zadanie("Wydruk", "{}")
         Dim _Zakonczone As Integer = CInt(Sql("insert into JK_Optima_Cron (JK_Optima_Cron_Dzialanie, JK_Optima_Cron_Zakonczony, JK_Optima_Cron_Poprawnie, JK_Optima_Cron_Rezultat) values ('Wydruk', 1, 1, 'ok')"))
@@ -78,7 +78,7 @@ Public Class Testy_Formularz
     End Sub
 
     <Fact>
-    Public Sub J4_Dwuklik_pokazuje_tekst_komorki()
+    Public Sub Dwuklik_pokazuje_tekst_komorki()
         Dim _Forma As Form1 = Przygotuj()
         Dim _ID As Integer = Dodaj_Zadanie("Wydruk", "{""a"":""tekst komórki""}")
         _Forma.RadioButton3.Checked = True
@@ -117,7 +117,7 @@ Public Class Testy_Formularz
     End Sub
 
     <Fact>
-    Public Sub J5_J6_Automat_zapisywany_timery_pasek_i_zasobnik()
+    Public Sub Automat_zapisywany_timery_pasek_i_zasobnik()
         Dim _Forma As Form1 = Przygotuj()
         _Forma.CheckBox_Automat.Checked = False
         _Forma.CheckBox_Automat.Checked = True
@@ -150,7 +150,7 @@ Public Class Testy_Formularz
     End Sub
 
     <Fact>
-    Public Sub J8_Bez_licencji_kolejka_nie_jest_wykonywana()
+    Public Sub Bez_licencji_kolejka_nie_jest_wykonywana()
         Dim _ID As Integer = Dodaj_Zadanie("Dodaj_Atrybuty_Towaru", "{""Filtr_Towaru"":""Twr_TwrID = 1""}")
         Tik()
         Dim _Wiersz As DataRow = Zadanie(_ID)
@@ -160,7 +160,7 @@ Public Class Testy_Formularz
     End Sub
 
     <Fact>
-    Public Sub J8_Nieudane_zadanie_zostaje_do_ponowienia_albo_konczy_sie_wg_ustawienia()
+    Public Sub Nieudane_zadanie_zostaje_do_ponowienia_albo_konczy_sie_wg_ustawienia()
         Sql("update JK_Optima_Cron set JK_Optima_Cron_Zakonczony = 1")
         Dim _Forma As Form1 = Przygotuj()
         For Each _Ponawiac As String In {"Tak", "Nie"}
@@ -183,7 +183,7 @@ Public Class Testy_Formularz
         Zdarzenie("Form1_Load")
     End Sub
     <Fact>
-    Public Sub J14_Menu_ustawien_pokazuje_grupy_i_zapisuje_zmiany()
+    Public Sub Menu_ustawien_pokazuje_grupy_i_zapisuje_zmiany()
         Dim _Forma As Form1 = Przygotuj()
         Dim _Grupy = _Forma.TSMI_Parametry.DropDownItems.Cast(Of ToolStripMenuItem).ToDictionary(Function(m) m.Text)
         Assert.Equal({"Ogólne", "Obsługa inwentaryzacji", "RO=>r.wew; RO=>PWP, RO=>MM", "Asseco BS", "RW => PW (produkcja Evnelia)", "PW => RW (z cechami)"}, _Grupy.Keys.ToArray())
@@ -217,7 +217,7 @@ Public Class Testy_Formularz
     End Function
 
     <Fact>
-    Public Sub J7_Program_konczy_sie_po_kolejce_a_bez_bazy_nie_startuje()
+    Public Sub Program_konczy_sie_po_kolejce_a_bez_bazy_nie_startuje()
         Przygotuj()
         Dim _Polaczenie As String = Odczytaj("Serwer_Polaczenie")
         Try

@@ -4,7 +4,7 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 Imports JK_Optima_Cron
 
-''' <summary>J8a–J8g, J10, J11, J13 through the program's own code, behind the licence, on rows and files made here.</summary>
+''' <summary>The queued document and attribute tasks with their mail, RW => PW, PW => RW with features and the RO conversion, through the program's own code, behind the licence, on rows and files made here.</summary>
 <Collection("JK")>
 Public Class Testy_Optima
     Private ReadOnly k As String = Now.ToString("HHmmssfff")
@@ -44,7 +44,7 @@ Public Class Testy_Optima
     End Function
 
     <Fact>
-    Public Sub J8a_Dodaj_dokumentHA_naglowek_elementy_i_powiazania()
+    Public Sub Dodaj_dokumentHA_naglowek_elementy_i_powiazania()
         Przygotuj()
         Dim _A = Towar("A"), _B = Towar("B"), _Powiazany = Dokument(308)
         Dim _Knt = Wstaw("cdn.Kontrahenci (Knt_Kod, Knt_Nazwa1)", "K" & k, "Odbiorca")
@@ -60,7 +60,7 @@ Public Class Testy_Optima
     End Sub
 
     <Fact>
-    Public Sub J8b_Zmien_dokumentHA_naglowek_nowy_element_i_powiazania()
+    Public Sub Zmien_dokumentHA_naglowek_nowy_element_i_powiazania()
         Przygotuj()
         Dim _A = Towar("A"), _B = Towar("B"), _Dokument = Dokument(304), _Powiazany = Dokument(308)
         Element(_Dokument, _A, 1)
@@ -84,17 +84,17 @@ Public Class Testy_Optima
     End Sub
 
     <Fact>
-    Public Sub J8c_Koryguj_dokumentHA_ilosci_ujemne_wg_towaru()
+    Public Sub Koryguj_dokumentHA_ilosci_ujemne_wg_towaru()
         Korekta("Koryguj_dokumentHA", 304, -1)
     End Sub
 
     <Fact>
-    Public Sub J8d_Koryguj_dokumentHAMM_ilosci_wg_towaru()
+    Public Sub Koryguj_dokumentHAMM_ilosci_wg_towaru()
         Korekta("Koryguj_dokumentHAMM", 312, 1)
     End Sub
 
     <Fact>
-    Public Sub J8e_Dodaj_Atrybuty_Towaru()
+    Public Sub Dodaj_Atrybuty_Towaru()
         Przygotuj()
         Dim _A = Towar("A")
         Wstaw("cdn.DefAtrybuty (DeA_Kod)", "KOL" & k)
@@ -105,7 +105,7 @@ Public Class Testy_Optima
     End Sub
 
     <Fact>
-    Public Sub J8f_Usun_Atrybuty_Towaru_az_do_ostatniego_danego_kodu()
+    Public Sub Usun_Atrybuty_Towaru_az_do_ostatniego_danego_kodu()
         Przygotuj()
         Dim _A = Towar("A"), _X = Wstaw("cdn.DefAtrybuty (DeA_Kod)", "X" & k), _Y = Wstaw("cdn.DefAtrybuty (DeA_Kod)", "Y" & k)
         For Each _Atrybut In {_X, _Y, _X}
@@ -117,7 +117,7 @@ Public Class Testy_Optima
     End Sub
 
     <Fact>
-    Public Sub J8g_Poczta_do_operatora_dokumentu_powiazanego()
+    Public Sub Poczta_do_operatora_dokumentu_powiazanego()
         Przygotuj()
         Dim _Ope = Wstaw("cdn.Operatorzy (Ope_Kod, Ope_Email)", "O" & k, "o" & k & "@localhost")
         Dim _Knt = Wstaw("cdn.Kontrahenci (Knt_Kod, Knt_Nazwa1)", "K" & k, "Firma" & k)
@@ -136,7 +136,7 @@ Public Class Testy_Optima
     End Sub
 
     <Fact>
-    Public Sub J8_Bledy_operatora_definicji_i_towaru_zapisane_w_zadaniu()
+    Public Sub Bledy_operatora_definicji_i_towaru_zapisane_w_zadaniu()
         Dim _Forma = Przygotuj()
         Dim _Ponownie As Boolean = _Forma.Probowac_Ponownie
         _Forma.Probowac_Ponownie = False
@@ -161,7 +161,7 @@ Public Class Testy_Optima
     End Sub
 
     <Fact>
-    Public Sub J10_RW_PW_z_kolektora_oraz_PW_bez_receptury()
+    Public Sub RW_PW_z_kolektora_oraz_PW_bez_receptury()
         Przygotuj()
         Dim _Katalogi = Katalogi(), _We = _Katalogi.We, _Wy = _Katalogi.Wy
         Dim _M1 = Wstaw("cdn.Magazyny (Mag_Symbol)", "M1" & k), _M2 = Wstaw("cdn.Magazyny (Mag_Symbol)", "M2" & k)
@@ -200,7 +200,7 @@ Public Class Testy_Optima
     End Sub
 
     <Fact>
-    Public Sub J11_PW_RW_z_cechami_oraz_plik_bez_pasujacej_dostawy()
+    Public Sub PW_RW_z_cechami_oraz_plik_bez_pasujacej_dostawy()
         Przygotuj()
         Dim _Katalogi = Katalogi(), _We = _Katalogi.We, _Wy = _Katalogi.Wy
         Dim _Sur = Wstaw("cdn.DefAtrybuty (DeA_Kod)", "SUR" & k)
@@ -240,7 +240,7 @@ Public Class Testy_Optima
     End Sub
 
     <Fact>
-    Public Sub J13_RO_zatwierdzone_z_PWP_i_MM_oraz_RO_bez_produktow()
+    Public Sub RO_zatwierdzone_z_PWP_i_MM_oraz_RO_bez_produktow()
         Przygotuj()
         Dim _Knt = Wstaw("cdn.Kontrahenci (Knt_Kod)", "AAA" & k), _Mag = Wstaw("cdn.Magazyny (Mag_Symbol)", "M" & k)
         Dim _P = Towar("P", "", 1), _T = Towar("T"), _RO1 = Dokument(308, _Knt), _RO2 = Dokument(308, _Knt)

@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>J9 (AIP part-sheets) and J12 (export to the Asseco BS stand-in), through Form1's Timer1 tick.</summary>
+''' <summary>AIP part-sheets and the export to the Asseco BS stand-in, through Form1's Timer1 tick.</summary>
 <Collection("JK")>
 Public Class Testy_WMS
 
@@ -9,7 +9,7 @@ Public Class Testy_WMS
     Private ReadOnly _Z As String = "W" & Guid.NewGuid.ToString("N").Substring(0, 8)
 
     <Fact>
-    Public Sub J9_AIP_arkusze_po_3_pozycje_numerowane_po_ostatnim()
+    Public Sub AIP_arkusze_po_3_pozycje_numerowane_po_ostatnim()
         Przygotuj()
         Dim _Status As String = "Zamknięty " & _Z
         Dim _AI As Integer = CInt(Sql("insert into cdn.TraNag (TrN_NumerPelny) values (@p0)", "AI/" & _Z))
@@ -39,7 +39,7 @@ Public Class Testy_WMS
     End Sub
 
     <Fact>
-    Public Sub J12_Eksport_grup_towarow_i_MM_raz()
+    Public Sub Eksport_grup_towarow_i_MM_raz()
         Przygotuj()
         Atrybut(1) : Atrybut(4)
         Dim _GA As Integer = Grupa("GA" & _Z, "Grupa Ą & <B> " & _Z, 0)
@@ -77,7 +77,7 @@ Public Class Testy_WMS
     End Sub
 
     <Fact>
-    Public Sub J12_Odrzucony_rekord_nic_nie_oznacza_a_odpowiedz_w_logu()
+    Public Sub Odrzucony_rekord_nic_nie_oznacza_a_odpowiedz_w_logu()
         Przygotuj()
         Atrybut(1)
         Dim _Dobry As Integer = Towar("T" & _Z, 0)

@@ -1,4 +1,4 @@
--- Stand-in for the WMS side of the company database: the AIP feed, the inventory status and the part-sheets of inventory (J9).
+-- Stand-in for the WMS side of the company database: the AIP feed, the inventory status and the part-sheets of inventory.
 CREATE TABLE IF NOT EXISTS dbo.WMS_AIP2OPT (
   AIP_ID INT AUTO_INCREMENT PRIMARY KEY,
   AI_ID INT NOT NULL,
