@@ -405,18 +405,18 @@ Module GenerujDokumenty
     ''' <summary>
     ''' Returns an empty string, not a JSON message.
     ''' </summary>
-    Public Function JK_dodaj_firme(_NazaBazy As String, _NazaBazyWzoru As String, _Funkcja_Wolajaca As String, _KEY As String) As String
+    Public Function JK_dodaj_firme(_NazwaBazy As String, _NazwaBazyWzoru As String, _Funkcja_Wolajaca As String, _KEY As String) As String
         Return ""
     End Function
 
     ''' <summary>
     ''' Returns Nothing.
     ''' </summary>
-    Public Function JK_wykonaj_kopie_firmy(_NazaBazy As String)
+    Public Function JK_wykonaj_kopie_firmy(_NazwaBazy As String)
         Return Nothing
     End Function
 
-    Public Function JK_przywroc_kopie_firmy(_NazaBazy As String, _NazaBazyWzoru As String) As String
+    Public Function JK_przywroc_kopie_firmy(_NazwaBazy As String, _NazwaBazyWzoru As String) As String
         Return ""
     End Function
 

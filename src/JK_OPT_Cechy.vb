@@ -5,7 +5,7 @@ Public Module JK_OPT_Cechy
     ''' TrSIdDost on the first slot that matches with enough available quantity, else -1.
     ''' </summary>
     Private Function Oddaj_ID_Dostawy_pom(_dostawa As CDNHlmn.DostawaElem, _Cecha_Kod As String, _Wartosc As String, _Ilosc_Wymagana As Double) As Integer
-        Dim _pom_ID_Dostawcy = -1
+        Dim _pom_ID_Dostawy = -1
         ' Normalised once so every slot comparison ignores surrounding spaces and letter case. A
         ' Nothing code or value throws here.
         _Wartosc = _Wartosc.Trim.ToUpper
@@ -14,34 +14,34 @@ Public Module JK_OPT_Cechy
         ' The quantity test is repeated in every slot, so an exact attribute match still yields -1
         ' when IloscDostepna is below the required amount.
         If _dostawa.Cecha1_Kod.Trim.ToUpper = _Cecha_Kod And _dostawa.Cecha1_Wartosc.Trim.ToUpper = _Wartosc And _dostawa.IloscDostepna >= _Ilosc_Wymagana Then
-            _pom_ID_Dostawcy = _dostawa.TrSIdDost
+            _pom_ID_Dostawy = _dostawa.TrSIdDost
         Else
             If _dostawa.Cecha2_Kod.Trim.ToUpper = _Cecha_Kod And _dostawa.Cecha2_Wartosc.Trim.ToUpper = _Wartosc And _dostawa.IloscDostepna >= _Ilosc_Wymagana Then
-                _pom_ID_Dostawcy = _dostawa.TrSIdDost
+                _pom_ID_Dostawy = _dostawa.TrSIdDost
             Else
                 If _dostawa.Cecha3_Kod.Trim.ToUpper = _Cecha_Kod And _dostawa.Cecha3_Wartosc.Trim.ToUpper = _Wartosc And _dostawa.IloscDostepna >= _Ilosc_Wymagana Then
-                    _pom_ID_Dostawcy = _dostawa.TrSIdDost
+                    _pom_ID_Dostawy = _dostawa.TrSIdDost
                 Else
                     If _dostawa.Cecha4_Kod.Trim.ToUpper = _Cecha_Kod And _dostawa.Cecha4_Wartosc.Trim.ToUpper = _Wartosc And _dostawa.IloscDostepna >= _Ilosc_Wymagana Then
-                        _pom_ID_Dostawcy = _dostawa.TrSIdDost
+                        _pom_ID_Dostawy = _dostawa.TrSIdDost
                     Else
                         If _dostawa.Cecha5_Kod.Trim.ToUpper = _Cecha_Kod And _dostawa.Cecha5_Wartosc.Trim.ToUpper = _Wartosc And _dostawa.IloscDostepna >= _Ilosc_Wymagana Then
-                            _pom_ID_Dostawcy = _dostawa.TrSIdDost
+                            _pom_ID_Dostawy = _dostawa.TrSIdDost
                         Else
                             If _dostawa.Cecha6_Kod.Trim.ToUpper = _Cecha_Kod And _dostawa.Cecha6_Wartosc.Trim.ToUpper = _Wartosc And _dostawa.IloscDostepna >= _Ilosc_Wymagana Then
-                                _pom_ID_Dostawcy = _dostawa.TrSIdDost
+                                _pom_ID_Dostawy = _dostawa.TrSIdDost
                             Else
                                 If _dostawa.Cecha7_Kod.Trim.ToUpper = _Cecha_Kod And _dostawa.Cecha7_Wartosc.Trim.ToUpper = _Wartosc And _dostawa.IloscDostepna >= _Ilosc_Wymagana Then
-                                    _pom_ID_Dostawcy = _dostawa.TrSIdDost
+                                    _pom_ID_Dostawy = _dostawa.TrSIdDost
                                 Else
                                     If _dostawa.Cecha8_Kod.Trim.ToUpper = _Cecha_Kod And _dostawa.Cecha8_Wartosc.Trim.ToUpper = _Wartosc And _dostawa.IloscDostepna >= _Ilosc_Wymagana Then
-                                        _pom_ID_Dostawcy = _dostawa.TrSIdDost
+                                        _pom_ID_Dostawy = _dostawa.TrSIdDost
                                     Else
                                         If _dostawa.Cecha9_Kod.Trim.ToUpper = _Cecha_Kod And _dostawa.Cecha9_Wartosc.Trim.ToUpper = _Wartosc And _dostawa.IloscDostepna >= _Ilosc_Wymagana Then
-                                            _pom_ID_Dostawcy = _dostawa.TrSIdDost
+                                            _pom_ID_Dostawy = _dostawa.TrSIdDost
                                         Else
                                             If _dostawa.Cecha10_Kod.Trim.ToUpper = _Cecha_Kod And _dostawa.Cecha10_Wartosc.Trim.ToUpper = _Wartosc And _dostawa.IloscDostepna >= _Ilosc_Wymagana Then
-                                                _pom_ID_Dostawcy = _dostawa.TrSIdDost
+                                                _pom_ID_Dostawy = _dostawa.TrSIdDost
                                             End If
                                         End If
                                     End If
@@ -53,7 +53,7 @@ Public Module JK_OPT_Cechy
             End If
         End If
 
-        Return _pom_ID_Dostawcy
+        Return _pom_ID_Dostawy
     End Function
 
     ''' <summary>
@@ -64,7 +64,7 @@ Public Module JK_OPT_Cechy
         Dim _pom_ID_Dostawy As Integer = -1
 
         For Each _Dostawa As CDNHlmn.DostawaElem In _Dostawy
-            Dim _pom_ID_Dostawcy As New ArrayList
+            Dim _pom_ID_Dostaw As New ArrayList
 
             For i As Integer = 0 To pom_Kody_Cech_RW.Length - 1
 
@@ -73,16 +73,16 @@ Public Module JK_OPT_Cechy
                 Dim _pom_ID_Przesuniecie As Integer = Oddaj_ID_Dostawy_pom(_Dostawa, pom_Kody_Cech_RW(i), dane(i), _Ilosc_Wymagana)
 
                 If _pom_ID_Przesuniecie > -1 Then
-                    _pom_ID_Dostawcy.Add(_pom_ID_Przesuniecie)
+                    _pom_ID_Dostaw.Add(_pom_ID_Przesuniecie)
                 End If
             Next
 
             ' A pair with no matching slot adds nothing, so the count falls short and the delivery
             ' is skipped. With no codes, 0 is returned for the first delivery.
-            If _pom_ID_Dostawcy.Count = pom_Kody_Cech_RW.Length Then
+            If _pom_ID_Dostaw.Count = pom_Kody_Cech_RW.Length Then
                 Dim _prawda As Boolean = True
                 Dim _pomocnicza As Object = Nothing
-                For Each _pom As Object In _pom_ID_Dostawcy
+                For Each _pom As Object In _pom_ID_Dostaw
                     If IsNothing(_pomocnicza) Then
                         _pomocnicza = _pom
                     End If

@@ -79,8 +79,8 @@ Module Module_Generowanie_PW_RW_cechy
                             JK_OPT_Nowy_dokument_PW.DataWys = Format(Now, "yyyy-MM-dd")
                             JK_OPT_Nowy_dokument_PW.Podmiot = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").item("Knt_Kod = '" & Kod_kontrahenta_dla_PW & "'")
                             CType(JK_OPT_Nowy_dokument_PW.Numerator, OP_KASBOLib.Numerator).DefinicjaDokumentu = JK_OPT_Definicja_PW
-                            Dim Magazyn_JK_OPT As CDNHlmn.Magazyn = JK_OPT_Sesja.CreateObject("CDN.Magazyny").item("Mag_Symbol = '" & Kod_magazynu_PW & "'")
-                            JK_OPT_Nowy_dokument_PW.MagazynZrodlowyID = Magazyn_JK_OPT.ID
+                            Dim Magazyn_PW As CDNHlmn.Magazyn = JK_OPT_Sesja.CreateObject("CDN.Magazyny").item("Mag_Symbol = '" & Kod_magazynu_PW & "'")
+                            JK_OPT_Nowy_dokument_PW.MagazynZrodlowyID = Magazyn_PW.ID
 
                             Dim JK_OPT_Nowy_dokument_RW As CDNHlmn.DokumentHaMag = JK_OPT_Sesja.CreateObject("CDN.DokumentyHaMag").AddNew
                             JK_OPT_Nowy_dokument_RW.Rodzaj = 304000
@@ -91,8 +91,8 @@ Module Module_Generowanie_PW_RW_cechy
                             JK_OPT_Nowy_dokument_RW.DataWys = Format(Now, "yyyy-MM-dd")
                             JK_OPT_Nowy_dokument_RW.Podmiot = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").item("Knt_Kod = '" & Kod_kontrahenta_dla_RW & "'")
                             CType(JK_OPT_Nowy_dokument_RW.Numerator, OP_KASBOLib.Numerator).DefinicjaDokumentu = JK_OPT_Definicja_RW
-                            Dim Magazyn_do_OPT As CDNHlmn.Magazyn = JK_OPT_Sesja.CreateObject("CDN.Magazyny").item("Mag_Symbol = '" & Kod_magazynu_RW & "'")
-                            JK_OPT_Nowy_dokument_RW.MagazynZrodlowyID = Magazyn_do_OPT.ID
+                            Dim Magazyn_RW As CDNHlmn.Magazyn = JK_OPT_Sesja.CreateObject("CDN.Magazyny").item("Mag_Symbol = '" & Kod_magazynu_RW & "'")
+                            JK_OPT_Nowy_dokument_RW.MagazynZrodlowyID = Magazyn_RW.ID
 
                             For Each Dzialanie In JK_Zawartosc_pliku
                                 ' The first blank line ends the file; any lines after it are not
@@ -106,16 +106,16 @@ Module Module_Generowanie_PW_RW_cechy
                                 Dim JK_Zawartosc_dzialania() As String = Dzialanie.Split("^")
                                 ' Reset for every line, so a line never takes the price of the
                                 ' previous one.
-                                Dim JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW As Double = 0
+                                Dim JK_Cena_z_RW_dla_PW As Double = 0
 
                                 'Generuj element RW 
                                 Dim JK_OPT_Elem_RW As CDNHlmn.ElementHaMag = JK_OPT_Nowy_dokument_RW.Elementy.AddNew
                                 'Szukanie towaru  
 
-                                Dim Indeks1 As Integer = -1
+                                Dim ID_Towaru As Integer = -1
                                 ' Starts at -1 so the first increment reads field 2, the first
                                 ' attribute value.
-                                Dim Indeks2 As Integer = -1
+                                Dim Nr_cechy As Integer = -1
 
 
                                 ' "1=1" lets every attribute condition be appended with a leading
@@ -126,8 +126,8 @@ Module Module_Generowanie_PW_RW_cechy
                                 ' with fewer values than codes throws IndexOutOfRangeException,
                                 ' and the whole file is marked as failed.
                                 For Each Element In Cechy_Dla_RW.Split("#")
-                                    Indeks2 += 1
-                                    Dim Wartosc_cechy As String = JK_Zawartosc_dzialania((2 + Indeks2))
+                                    Nr_cechy += 1
+                                    Dim Wartosc_cechy As String = JK_Zawartosc_dzialania((2 + Nr_cechy))
 
                                     ' Looks up the attribute ID by its code, with quotes doubled.
                                     Dim Tablica_ID_cech As DataTable = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Select("DeA_DeAId", "CDN.DefAtrybuty", "(DeA_Kod = '" & Element.Trim.Replace("'", "''") & "')", "", False, 0)
@@ -148,7 +148,7 @@ Module Module_Generowanie_PW_RW_cechy
                                         WhereDlaPoszukaniaDostawy &= " )"
                                     Else
                                         ' An unknown attribute code adds "1 = 0", so no lot
-                                        ' matches and Indeks1 stays -1.
+                                        ' matches and ID_Towaru stays -1.
                                         JK_Bibliotekax_4.Module_LOG.LOG_Zapisz_do_LOGu("BŁĄD! Nie znalazłem cechy: " & Element & " z wartością: " & Wartosc_cechy, "", "Ścieżka do plików LOG")
                                         WhereDlaPoszukaniaDostawy &= " AND "
                                         WhereDlaPoszukaniaDostawy &= " 1 = 0 "
@@ -158,11 +158,11 @@ Module Module_Generowanie_PW_RW_cechy
                                 ' item is not fixed.
                                 Dim TablicaTowarow As DataTable = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Select("top(1) TrE_TwrId", "CDN.TraSElemDost INNER JOIN CDN.TraElem ON CDN.TraSElemDost.TsD_TrEId = CDN.TraElem.TrE_TrEID", WhereDlaPoszukaniaDostawy, "", False, 0)
                                 If TablicaTowarow.Rows.Count > 0 Then
-                                    Indeks1 = TablicaTowarow.Rows(0).Item("TrE_TwrId")
+                                    ID_Towaru = TablicaTowarow.Rows(0).Item("TrE_TwrId")
                                 End If
 
                                 ' When no lot matched, the item is looked up with ID -1.
-                                JK_OPT_Elem_RW.Towar = JK_OPT_Sesja.CreateObject("CDN.Towary").Item("Twr_TwrID = " & Indeks1 & " ")
+                                JK_OPT_Elem_RW.Towar = JK_OPT_Sesja.CreateObject("CDN.Towary").Item("Twr_TwrID = " & ID_Towaru & " ")
                                 'Przywrócenie dostawy
 
                                 Dim atrybuty_temp() As String = Cechy_Dla_RW.Split("#")
@@ -195,7 +195,7 @@ Module Module_Generowanie_PW_RW_cechy
                                 Next
 
                                 'Pobranie ceny wyciągniętej p przez kolektor z dokumentu RW. Potem ta cena zostanie przypisana do Ceny (WartoscNetto)
-                                JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW = CType(JK_OPT_Elem_RW.WartoscNetto, Double) / CDbl(JK_Zawartosc_dzialania(1))
+                                JK_Cena_z_RW_dla_PW = CType(JK_OPT_Elem_RW.WartoscNetto, Double) / CDbl(JK_Zawartosc_dzialania(1))
 
                                 'Generuj element PW
 
@@ -208,8 +208,8 @@ Module Module_Generowanie_PW_RW_cechy
                                 JK_OPT_Elem_PW.Ilosc = CDbl(JK_Zawartosc_dzialania(1))
                                 ' Both prices take the unit price: the net value read from the other
                                 ' element after its lot was set, over the scanned quantity.
-                                JK_OPT_Elem_PW.Cena0 = CType(JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW, Decimal)
-                                JK_OPT_Elem_PW.CenaT = CType(JK_Cena_z_dokumentu_RW_zaciagnieta_z_PW_Pozniej_przypisana_do_ceny_w_PW, Decimal)
+                                JK_OPT_Elem_PW.Cena0 = CType(JK_Cena_z_RW_dla_PW, Decimal)
+                                JK_OPT_Elem_PW.CenaT = CType(JK_Cena_z_RW_dla_PW, Decimal)
 
                                 ' One new lot on this element carries the attribute values from
                                 ' the file.
