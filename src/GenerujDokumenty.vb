@@ -106,22 +106,19 @@ Module GenerujDokumenty
                         ' from earlier elements stay only in the discarded buffer.
                         _Last_Error = dekoduj_dane2(obj, Format(no, "000000") + "__", 0)
                         If _Last_Error <> _Odp_OK Then
-                            pom_Wynik = _Last_Error
-                            Return pom_Wynik
+                            Return _Last_Error
                         End If
                     Next
                 Else ' jest to pojedynczy obiekt, który może mieć zagnieżdżenia :  [{},{}]
                     _Last_Error = dekoduj_dane2(pom_dane_z_JSON, "", 0)
                     If _Last_Error <> _Odp_OK Then
-                        pom_Wynik = _Last_Error
-                        Return pom_Wynik
+                        Return _Last_Error
                     End If
                 End If
 
                 pom_Wynik = pom_tbl_for_JSON
             Catch ex As Exception
-                pom_Wynik = Return_Blad(ex.Message)
-                Return pom_Wynik
+                Return Return_Blad(ex.Message)
             End Try
         End If
 
@@ -162,8 +159,7 @@ Module GenerujDokumenty
                             End If
                             _Last_Error = dekoduj_dane2(obj(i), _name, _poziom + 1)
                             If _Last_Error <> _Odp_OK Then
-                                pom_Wynik = _Last_Error
-                                Return pom_Wynik
+                                Return _Last_Error
                             End If
                             ' The prefix is restored so that the sibling keys after this array are
                             ' not named under it.
@@ -178,15 +174,13 @@ Module GenerujDokumenty
                         End If
                         _Last_Error = dekoduj_dane2(obj(i), _name, _poziom + 1)
                         If _Last_Error <> _Odp_OK Then
-                            pom_Wynik = _Last_Error
-                            Return pom_Wynik
+                            Return _Last_Error
                         End If
                         _name = pom_name_old
                     ' Any other value type, JSON null included, rejects the whole input with an
                     ' error.
                     Case Else
-                        pom_Wynik = Return_Blad("Nie obsługiwany typ danych: " + obj(i).GetType().Name)
-                        Return pom_Wynik
+                        Return Return_Blad("Nie obsługiwany typ danych: " + obj(i).GetType().Name)
                 End Select
             Next
 
@@ -210,9 +204,7 @@ Module GenerujDokumenty
         Try
             For Each itm In pom_dane_z_JSON
                 If _Szukane.Trim.ToUpper = itm(1).ToString.Trim.ToUpper Then
-                    pom_Return = itm(2)
-                    Return pom_Return
-
+                    Return itm(2)
                 End If
             Next
 
@@ -232,7 +224,7 @@ Module GenerujDokumenty
 
         ' Backslashes and double quotes are escaped so that the message text does not end the JSON
         ' string early. An apostrophe needs no escape in JSON.
-        Return "{""success"":false,""results"":{""error"":""" & _Tekst.ToString.Replace("\", "\\").Replace("""", "\""") & """}}"
+        Return "{""success"":false,""results"":{""error"":""" & _Tekst.Replace("\", "\\").Replace("""", "\""") & """}}"
     End Function
 
     ''' <summary>
