@@ -199,12 +199,14 @@ Module Module_Generowanie_RW_PW
                         ' archived too: the next run must not make its lines again. File.Move throws if
                         ' the target exists, so an earlier archived file with the same name is deleted
                         ' first.
-                        If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora) Then
-                            LOG_Zapisz_do_LOGu("Przenoszenie pliku: " + JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora)
-                            If File.Exists(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora) Then File.Delete(JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora)
-                            File.Move(JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora, JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora)
+                        Dim _Plik_Zrodlowy As String = JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora
+                        Dim _Plik_Archiwum As String = JK_LastChar(Rejestr_Odczytaj("Scieżka zapisu plików po imporcie z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora
+                        If File.Exists(_Plik_Zrodlowy) Then
+                            LOG_Zapisz_do_LOGu("Przenoszenie pliku: " + _Plik_Zrodlowy)
+                            If File.Exists(_Plik_Archiwum) Then File.Delete(_Plik_Archiwum)
+                            File.Move(_Plik_Zrodlowy, _Plik_Archiwum)
 
-                            LOG_Zapisz_do_LOGu("Przeniesiono plik: " + JK_LastChar(Rejestr_Odczytaj("Scieżka do plików z kolektorów (produkcja Evnelia)").ToString.Trim, "\") + _Plik_Z_Kolektora)
+                            LOG_Zapisz_do_LOGu("Przeniesiono plik: " + _Plik_Zrodlowy)
                         End If
 
                     Next
